@@ -1,0 +1,7 @@
+''' <summary>
+''' Date and distance are stored as preformatted strings and written unchanged.
+''' </summary>
+Public Class DatiVeicoli
+    Public Data As String
+    Public TotalePercorso As String
+End Class

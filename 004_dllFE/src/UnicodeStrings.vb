@@ -1,0 +1,3 @@
+Public Class UnicodeStrings
+
+End Class
