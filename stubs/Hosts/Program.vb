@@ -1,0 +1,20 @@
+' Stand-in hosts: starts every stand-in server of this repository on loopback and runs until
+' stopped. Each stand-in's own file says what it stands in for.
+Module Program
+
+    ''' <summary>Opens a BasicHttpBinding service host for one stand-in at the given address.</summary>
+    Public Function OpenHost(service As Object, contract As Type, address As String) As ServiceHost
+        Dim host As New ServiceHost(service, New Uri(address))
+        host.AddServiceEndpoint(contract, New BasicHttpBinding() With {.MaxReceivedMessageSize = Integer.MaxValue}, "")
+        host.Open()
+        Return host
+    End Function
+
+    Sub Main()
+        Console.WriteLine("licence server    " & LicenceServer.Start(LicenceServer.DefaultAddress).BaseAddresses(0).ToString())
+        Console.WriteLine("shipment service  " & ShipmentService.Start(ShipmentService.DefaultAddress).BaseAddresses(0).ToString())
+        Console.WriteLine("stand-ins running; stop with Ctrl+C")
+        Threading.Thread.Sleep(Threading.Timeout.Infinite)
+    End Sub
+
+End Module
