@@ -1,6 +1,7 @@
 ' The ERP host's part: one short use of each part, run against the stand-ins of stubs/Hosts.
 Imports dllMZ4Lanbemex.ServiceReference1
 Imports dllLanbemexLic.net.mimeza.server
+Imports dllHypCut
 
 Module Program
 
@@ -17,6 +18,13 @@ Module Program
         Dim lic As New Service1()
         Console.WriteLine("002 TestPassword: " & lic.TestPassword("PID", "password"))
         Console.WriteLine("002 GetLanbemexLic: """ & lic.GetLanbemexLic("pi", "ll") & """ (refused)")
+
+        ' 006: the HCService at its fixed address keeps a laser, then takes a nesting file for it.
+        Dim hc As New clsHypCut()
+        Console.WriteLine("006 SaveLaserData: " & hc.SaveLaserData(1, "Laser1", "127.0.0.1", "/lasers/1", "", "ERP", "", ""))
+        Console.WriteLine("006 GetRestPath: " & hc.GetRestPath(1))
+        Dim vError As String = ""
+        Console.WriteLine("006 SendNestingFile: " & hc.SendNestingFile(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("G01 X10 Y10")), "sheet1.nc", "/lasers/1", "127.0.0.1", "", vError) & " " & vError)
     End Sub
 
 End Module

@@ -13,6 +13,7 @@ Module Program
     Sub Main()
         Console.WriteLine("licence server    " & LicenceServer.Start(LicenceServer.DefaultAddress).BaseAddresses(0).ToString())
         Console.WriteLine("shipment service  " & ShipmentService.Start(ShipmentService.DefaultAddress).BaseAddresses(0).ToString())
+        Console.WriteLine("HCService         " & HCService.Start(HCService.DefaultAddress).BaseAddresses(0).ToString())
         Console.WriteLine("stand-ins running; stop with Ctrl+C")
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub
