@@ -2,6 +2,7 @@
 Imports dllMZ4Lanbemex.ServiceReference1
 Imports dllLanbemexLic.net.mimeza.server
 Imports dllHypCut
+Imports SMRemoteCom
 
 Module Program
 
@@ -25,6 +26,23 @@ Module Program
         Console.WriteLine("006 GetRestPath: " & hc.GetRestPath(1))
         Dim vError As String = ""
         Console.WriteLine("006 SendNestingFile: " & hc.SendNestingFile(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("G01 X10 Y10")), "sheet1.nc", "/lasers/1", "127.0.0.1", "", vError) & " " & vError)
+
+        ' 007: a CommandHandler on the laser machine reads the sheets plan and loads a program.
+        Dim laser As New CommandHandler()
+        Console.WriteLine("007 Connect: " & laser.Connect("127.0.0.1", 9950, 2000))
+        For Each sheet As SheetInfo In laser.GetSheetsPlan().NextSheets
+            Console.WriteLine("007 next sheet: " & sheet.ProgramName & " " & sheet.MaterialId & " " & sheet.Thickness & " mm")
+        Next
+        Dim programPath As String = IO.Path.Combine(IO.Path.GetTempPath(), "example.nc")
+        IO.File.WriteAllText(programPath, "G01 X10 Y10")
+        laser.BeginLoadProgram(programPath)
+        Dim waited As Integer = 0
+        While laser.LoadingStatus = LoadingStatusType.None AndAlso waited < 5000
+            Threading.Thread.Sleep(50)
+            waited += 50
+        End While
+        Console.WriteLine("007 LoadingStatus: " & laser.LoadingStatus.ToString() & ", current program " & laser.Status.CurrentProgram)
+        laser.Disconnect()
     End Sub
 
 End Module

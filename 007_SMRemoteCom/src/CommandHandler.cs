@@ -76,7 +76,7 @@ namespace SMRemoteCom
             IpAddress = "";
             Port = 0;
 
-            Status = new BasicStatus(false, MachineStatusType.Powered_Off, "");
+            Status = new BasicStatus(false, MachineStatusType.MACHINE_CLOSED, "");
             LoadingStatus = LoadingStatusType.None;
             ReadyForLoading = false;
             ReadyForStartWork = false;

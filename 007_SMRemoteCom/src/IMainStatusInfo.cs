@@ -74,6 +74,10 @@ namespace SMRemoteCom
   /// </summary>
   public enum MachineStatusType
   {
+    /// <summary>
+    /// The initial state: machine off, no data received yet.
+    /// </summary>
+    MACHINE_CLOSED   = 0,
     Reset            = 1,
     Emergency        = 10,
     StandBy          = 13,

@@ -14,6 +14,9 @@ Module Program
         Console.WriteLine("licence server    " & LicenceServer.Start(LicenceServer.DefaultAddress).BaseAddresses(0).ToString())
         Console.WriteLine("shipment service  " & ShipmentService.Start(ShipmentService.DefaultAddress).BaseAddresses(0).ToString())
         Console.WriteLine("HCService         " & HCService.Start(HCService.DefaultAddress).BaseAddresses(0).ToString())
+        Dim laserLog As String = IO.Path.Combine(IO.Path.GetTempPath(), "laser-machine.log")
+        LaserMachine.Start(LaserMachine.DefaultPort, New IO.StreamWriter(laserLog, True))
+        Console.WriteLine("laser machine     127.0.0.1:" & LaserMachine.DefaultPort & " (log in " & laserLog & ")")
         Console.WriteLine("stand-ins running; stop with Ctrl+C")
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub
