@@ -20,6 +20,16 @@ Module Program
         Console.WriteLine("002 TestPassword: " & lic.TestPassword("PID", "password"))
         Console.WriteLine("002 GetLanbemexLic: """ & lic.GetLanbemexLic("pi", "ll") & """ (refused)")
 
+        ' 003: ctrlInd40 adds a laser to the Industry 4.0 job service, lists the lasers, removes it.
+        Dim ind40 As New dllCRM.ctrlInd40()
+        Console.WriteLine("003 AddLaser: " & ind40.AddLaser(1, "Laser1", "127.0.0.1", IO.Path.GetTempPath(), 8080, 30))
+        Dim lasers As ADODB.Recordset = ind40.GetLasers()
+        While Not lasers.EOF
+            Console.WriteLine("003 laser: " & lasers.Fields("IDMachine").Value & " " & lasers.Fields("Name").Value & " " & lasers.Fields("IPAddress").Value)
+            lasers.MoveNext()
+        End While
+        Console.WriteLine("003 RemoveLaser: " & ind40.RemoveLaser(1))
+
         ' 006: the HCService at its fixed address keeps a laser, then takes a nesting file for it.
         Dim hc As New clsHypCut()
         Console.WriteLine("006 SaveLaserData: " & hc.SaveLaserData(1, "Laser1", "127.0.0.1", "/lasers/1", "", "ERP", "", ""))

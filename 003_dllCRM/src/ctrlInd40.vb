@@ -46,6 +46,18 @@ Public Class ctrlInd40
 
     Function AddRobotSald(IDMachine As Short, LaserName As String, IPLaser As String, FilePath As String, Optional Data As String = "") As String
 
+        Dim gidaclient As ServiceReference1.SvcInd40Client = GetServiceReference()
+        Try
+            Dim risp As String = gidaclient.AddRobotSald(IDMachine, LaserName, IPLaser, FilePath, Data)
+            Dim dr_result As Dictionary(Of String, Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(risp)
+            If dr_result("success") Then
+                Return "OK#" + risp
+            Else
+                Return "KO#" & dr_result("error_message")
+            End If
+        Catch ex As Exception
+            Return "ERROR#" + ex.Message
+        End Try
     End Function
     ''' <summary>
     ''' Returns "OK#" plus the whole JSON reply, "KO#" plus the service error_message, or "ERROR#"
@@ -80,7 +92,7 @@ Public Class ctrlInd40
             'end conf
             .Open()
         End With
-
+        Return rcsR
     End Function
 
     ''' <summary>
@@ -445,7 +457,8 @@ Public Class ctrlInd40
                         pathfiles = st("filepath")
 
                         Dim snumber() As Integer = {30, 12, 7, 3, 2}
-
+                        dllCRM.ResultSimulator.SimulateResults(machinename, machinename, pathfiles, pathjobs, burstWeights:=snumber, sDate:=vDate)
+                        retVal = True
                     End If
                 Next
             End If
@@ -453,6 +466,7 @@ Public Class ctrlInd40
         Catch ex As Exception
 
         End Try
+        Return retVal
     End Function
 
     Function GetFileJobs(vIDMachine As Short) As ADODB.Recordset
@@ -1053,10 +1067,10 @@ Public Class ctrlInd40
         Try
             ' Stat, text and data must all be present. A missing one throws, no result.dat is
             ' written, and LDOText is still returned.
-            dictResultLanbemex.Add("stat", Base64Utils.ToBase64(dictStat("stat")))
-            dictResultLanbemex.Add("text", Base64Utils.ToBase64(dictStat("text")))
-            dictResultLanbemex.Add("job", Base64Utils.ToBase64(strDictjob))
-            dictResultLanbemex.Add("data", Base64Utils.ToBase64(dictStat("data")))
+            dictResultLanbemex.Add("stat", StringToBase64(dictStat("stat")))
+            dictResultLanbemex.Add("text", StringToBase64(dictStat("text")))
+            dictResultLanbemex.Add("job", StringToBase64(strDictjob))
+            dictResultLanbemex.Add("data", StringToBase64(dictStat("data")))
             ' newTime is iniTime moved by rndMinuti minutes and rndSecondi seconds. If the two
             ' draws are 4 and 20, that is 3 minutes and 20 seconds earlier.
             Dim rndMinuti As Integer = -GetNumeroCasuale(10, 1) + 1
@@ -1184,10 +1198,10 @@ Public Class ctrlInd40
 
         Dim dictResultLanbemex As Dictionary(Of String, String) = New Dictionary(Of String, String)
         Try
-            dictResultLanbemex.Add("stat", Base64Utils.ToBase64(dictStat("stat")))
-            dictResultLanbemex.Add("text", Base64Utils.ToBase64(dictStat("text")))
-            dictResultLanbemex.Add("job", Base64Utils.ToBase64(strDictjob))
-            dictResultLanbemex.Add("data", Base64Utils.ToBase64(dictStat("data")))
+            dictResultLanbemex.Add("stat", StringToBase64(dictStat("stat")))
+            dictResultLanbemex.Add("text", StringToBase64(dictStat("text")))
+            dictResultLanbemex.Add("job", StringToBase64(strDictjob))
+            dictResultLanbemex.Add("data", StringToBase64(dictStat("data")))
             Dim rndMinuti As Integer = -GetNumeroCasuale(10, 1) + 1
             Dim rndSecondi As Integer = -GetNumeroCasuale(59, 1)
             Dim newTime = DateAdd("n", rndMinuti, iniTime)

@@ -5,6 +5,8 @@ Module Program
     ''' <summary>Opens a BasicHttpBinding service host for one stand-in at the given address.</summary>
     Public Function OpenHost(service As Object, contract As Type, address As String) As ServiceHost
         Dim host As New ServiceHost(service, New Uri(address))
+        ' Calls are served on the host's own threads, whatever thread opened it.
+        host.Description.Behaviors.Find(Of ServiceBehaviorAttribute)().UseSynchronizationContext = False
         host.AddServiceEndpoint(contract, New BasicHttpBinding() With {.MaxReceivedMessageSize = Integer.MaxValue}, "")
         host.Open()
         Return host
@@ -14,6 +16,7 @@ Module Program
         Console.WriteLine("licence server    " & LicenceServer.Start(LicenceServer.DefaultAddress).BaseAddresses(0).ToString())
         Console.WriteLine("shipment service  " & ShipmentService.Start(ShipmentService.DefaultAddress).BaseAddresses(0).ToString())
         Console.WriteLine("HCService         " & HCService.Start(HCService.DefaultAddress).BaseAddresses(0).ToString())
+        Console.WriteLine("job service       " & JobService.Start(JobService.DefaultAddress).BaseAddresses(0).ToString())
         Dim laserLog As String = IO.Path.Combine(IO.Path.GetTempPath(), "laser-machine.log")
         LaserMachine.Start(LaserMachine.DefaultPort, New IO.StreamWriter(laserLog, True))
         Console.WriteLine("laser machine     127.0.0.1:" & LaserMachine.DefaultPort & " (log in " & laserLog & ")")
