@@ -28,6 +28,20 @@ Module Program
             Console.WriteLine("003 laser: " & lasers.Fields("IDMachine").Value & " " & lasers.Fields("Name").Value & " " & lasers.Fields("IPAddress").Value)
             lasers.MoveNext()
         End While
+
+        ' 003: the statistics of a job's .ldo log, computed by GetFileData, and the report written.
+        Dim jobFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "lanbemex-example")
+        IO.Directory.CreateDirectory(jobFolder)
+        IO.File.WriteAllText(IO.Path.Combine(jobFolder, "part1.nc"), "G01 X10 Y10")
+        IO.File.WriteAllLines(IO.Path.Combine(jobFolder, "part1.ldo"), {
+            "{""MachineType"":""Penta"",""MachineName"":""Laser1"",""CurrentProgram"":""part1.nc"",""DateTime"":""10/05/2024 08:00:00"",""MachineStatus"":70,""ProgramStatus"":2,""LaserStatus"":2,""LaserPower"":2000,""GasPressure"":10}",
+            "{""DateTime"":""10/05/2024 08:01:40"",""LaserPower"":2600}",
+            "{""DateTime"":""10/05/2024 08:02:30"",""MachineStatus"":100}",
+            "{""DateTime"":""10/05/2024 08:02:40""}"})
+        Dim sent As String = ind40.SendFileJob(IO.Path.Combine(jobFolder, "part1.nc"), 1, "erp", 0, True, "127.0.0.1")
+        Dim stat As ADODB.Recordset = ind40.GetFileData(1, CShort(sent.Split("#"c)(1)), "part1.nc", jobFolder)
+        Console.WriteLine("003 GetFileData OK: " & stat.Fields("OK").Value)
+        Console.WriteLine(IO.File.ReadAllText(IO.Path.Combine(jobFolder, "part1.txt")))
         Console.WriteLine("003 RemoveLaser: " & ind40.RemoveLaser(1))
 
         ' 006: the HCService at its fixed address keeps a laser, then takes a nesting file for it.

@@ -117,6 +117,7 @@ Public Class ctrlCRM
                 Dim oReader As New System.IO.StreamReader(oStream)
 
                 Dim rawresp As String = oReader.ReadToEnd()
+                oResponse.Close()
                 ' A response that is not a flat JSON object throws a non-Web exception, which the
                 ' outer handler shows.
                 Dim DictObj = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(rawresp)
@@ -163,6 +164,7 @@ Public Class ctrlCRM
                 Dim oReader As New System.IO.StreamReader(oStream)
 
                 Dim rawresp As String = oReader.ReadToEnd()
+                oResponse.Close()
                 Dim DictObj = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(rawresp)
                 Dim sObj As String = DictObj("data")
                 Return sObj
@@ -212,6 +214,7 @@ Public Class ctrlCRM
                     Dim oReader As New System.IO.StreamReader(oStream)
 
                     Dim rawresp As String = oReader.ReadToEnd()
+                    oResponse.Close()
                     myJson = rawresp
 
                 Catch wex As System.Net.WebException

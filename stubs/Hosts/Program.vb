@@ -17,6 +17,8 @@ Module Program
         Console.WriteLine("shipment service  " & ShipmentService.Start(ShipmentService.DefaultAddress).BaseAddresses(0).ToString())
         Console.WriteLine("HCService         " & HCService.Start(HCService.DefaultAddress).BaseAddresses(0).ToString())
         Console.WriteLine("job service       " & JobService.Start(JobService.DefaultAddress).BaseAddresses(0).ToString())
+        CrmApi.Start(CrmApi.DefaultUrl)
+        Console.WriteLine("CRM web API       " & CrmApi.DefaultUrl)
         Dim laserLog As String = IO.Path.Combine(IO.Path.GetTempPath(), "laser-machine.log")
         LaserMachine.Start(LaserMachine.DefaultPort, New IO.StreamWriter(laserLog, True))
         Console.WriteLine("laser machine     127.0.0.1:" & LaserMachine.DefaultPort & " (log in " & laserLog & ")")

@@ -1,0 +1,67 @@
+' Stand-in for the CRM web API that part 003's ctrlCRM posts to (GetContracts, GetCRM4Fatt): it
+' decodes the request body (Base64 of the JSON envelope with username, password and data) and
+' answers from the contracts and the items to invoice that it keeps.
+Imports System.IO
+Imports System.Net
+Imports System.Text
+Imports Newtonsoft.Json
+
+Public Class CrmApi
+
+    Public Const DefaultUrl As String = "http://localhost:9941/crm/"
+
+    ''' <summary>The contracts kept for each customer code (codanag).</summary>
+    Public ReadOnly Contracts As New Dictionary(Of String, List(Of Dictionary(Of String, Object)))
+    ''' <summary>The items to invoice: codiceLanbemex, codArt, Description, qta, um, costoUnitario.</summary>
+    Public ReadOnly Items As New List(Of Dictionary(Of String, String))
+    Private ReadOnly listener As New HttpListener()
+
+    Public Shared Function Start(url As String) As CrmApi
+        Dim api As New CrmApi()
+        api.listener.Prefixes.Add(url)
+        api.listener.Start()
+        Dim serve As New Threading.Thread(
+            Sub()
+                Try
+                    Do
+                        api.Answer(api.listener.GetContext())
+                    Loop
+                Catch ex As Exception
+                End Try
+            End Sub) With {.IsBackground = True}
+        serve.Start()
+        Return api
+    End Function
+
+    Public Sub [Stop]()
+        listener.Close()
+    End Sub
+
+    Private Sub Answer(context As HttpListenerContext)
+        Dim reply As String
+        Try
+            Dim body As String = New StreamReader(context.Request.InputStream).ReadToEnd()
+            Dim envelope = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(Encoding.UTF8.GetString(Convert.FromBase64String(body)))
+            Dim data = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(envelope("data"))
+            SyncLock Contracts
+                If data.ContainsKey("codanag") Then
+                    Dim held As List(Of Dictionary(Of String, Object)) = Nothing
+                    Contracts.TryGetValue(data("codanag"), held)
+                    reply = JsonConvert.SerializeObject(New Dictionary(Of String, String) From {
+                        {"data", JsonConvert.SerializeObject(If(held, New List(Of Dictionary(Of String, Object))))}})
+                Else
+                    reply = JsonConvert.SerializeObject(Items)
+                End If
+            End SyncLock
+        Catch ex As Exception
+            context.Response.StatusCode = 400
+            reply = ex.Message
+        End Try
+        Dim bytes As Byte() = Encoding.UTF8.GetBytes(reply)
+        context.Response.ContentType = "application/json"
+        context.Response.ContentLength64 = bytes.Length
+        context.Response.OutputStream.Write(bytes, 0, bytes.Length)
+        context.Response.Close()
+    End Sub
+
+End Class
