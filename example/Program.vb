@@ -44,6 +44,23 @@ Module Program
         Console.WriteLine(IO.File.ReadAllText(IO.Path.Combine(jobFolder, "part1.txt")))
         Console.WriteLine("003 RemoveLaser: " & ind40.RemoveLaser(1))
 
+        ' 004: a one-line invoice written as FatturaPA XML, loaded back and read as a recordset.
+        Dim fe As New dllFE.dllFE()
+        Dim body As New dllFE.FatturaElettronicaBody With {.DatiGenerali = New dllFE.DatiGenerali With {.DatiGeneraliDocumento = New dllFE.DatiGeneraliDocumento With {
+            .TipoDocumento = "TD01", .Divisa = "EUR", .Data = Today.ToString("yyyy-MM-dd"), .Numero = "1", .ImportoTotaleDocumento = "122.00"}},
+            .DatiBeniServizi = New dllFE.DatiBeniServizi()}
+        fe.AddDettaglioLinee2DatiBeniServizi(body.DatiBeniServizi, New dllFE.DettaglioLinee With {.NumeroLinea = "1", .Descrizione = "Taglio laser lamiera S235 sp. 3",
+            .Quantita = "10.00", .PrezzoUnitario = "10.00", .PrezzoTotale = "100.00", .AliquotaIVA = "22.00"})
+        fe.AddDatiRiepilogo2DatiBeniServizi(body.DatiBeniServizi, New dllFE.DatiRiepilogo With {.AliquotaIVA = "22.00", .ImponibileImporto = "100.00", .Imposta = "22.00", .EsigibilitaIVA = "I"})
+        Dim xml As String = IO.Path.Combine(IO.Path.GetTempPath(), "IT01234567890_00001.xml")
+        fe.WriteFatturaPE(xml, New dllFE.FatturaElettronica With {.FatturaElettronicaBody = body, .FatturaElettronicaHeader = New dllFE.FatturaElettronicaHeader With {
+            .DatiTrasmissione = New dllFE.DatiTrasmissione With {.ProgressivoInvio = "00001", .FormatoTrasmissione = "FPR12", .CodiceDestinatario = "0000000"}}})
+        Dim invoiceLines As ADODB.Recordset = fe.GetDettaglioFE(fe.LoadFE(xml), 1)
+        While Not invoiceLines.EOF
+            Console.WriteLine("004 line " & invoiceLines.Fields("Riga").Value & ": " & invoiceLines.Fields("Descr").Value & " " & invoiceLines.Fields("Qta").Value & " x " & invoiceLines.Fields("PzUn").Value & " = " & invoiceLines.Fields("PzTot").Value)
+            invoiceLines.MoveNext()
+        End While
+
         ' 006: the HCService at its fixed address keeps a laser, then takes a nesting file for it.
         Dim hc As New clsHypCut()
         Console.WriteLine("006 SaveLaserData: " & hc.SaveLaserData(1, "Laser1", "127.0.0.1", "/lasers/1", "", "ERP", "", ""))

@@ -373,10 +373,6 @@ End Class
 #End Region
 
 #Region "Classi collegate a FatturePrincipale"
-Public Class DatiVeicoli
-    Public Data As String
-    Public TotalePercorso As String
-End Class
 #End Region
 
 #End Region
@@ -412,7 +408,7 @@ End Class
 #End Region
 
 #Region "TerzoIntermediarioOSoggettoEmittente"
-Public Class TerzoIntermediarioOSoggettoEmittente
+Partial Public Class TerzoIntermediarioOSoggettoEmittente
     Public DatiAnagraficiTerzoIntermediario As DatiAnagraficiTerzoIntermediario
 
     ''' <summary>
@@ -449,7 +445,7 @@ Public Class DatiCosegnaTrasporto
     Public CodiceEORI As String
 
     <XmlElement("SedeResa")>
-    Public SedeResa As ModalitaResa
+    Public SedeResa As IndirizzoResa
 End Class
 
 #End Region

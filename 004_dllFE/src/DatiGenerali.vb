@@ -22,6 +22,6 @@ Public Class DatiGenerali
     Public DatiSAL As DatiSAL
     <XmlElement()>
     Public DatiDDT As List(Of DatiDDT)
-    Public DatiTrasporto As DatiTrasporto
+    Public DatiTrasporto As DatiCosegnaTrasporto
     Public FatturaPrincipale As FatturaPrincipale
 End Class

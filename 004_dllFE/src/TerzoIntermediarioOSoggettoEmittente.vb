@@ -1,6 +1,6 @@
 ''' <summary>
 ''' DatiAnagrafici has no initializer and stays Nothing until it is assigned.
 ''' </summary>
-Public Class TerzoIntermediarioOSoggettoEmittente
+Partial Public Class TerzoIntermediarioOSoggettoEmittente
     Public DatiAnagrafici As DatiAnagrafici
 End Class

@@ -40,6 +40,7 @@ Public Class dllFE
     Private errore As Boolean
     Private vDatiTrasmissione As DatiTrasmissione
     Private vFEVersion As FEVers = FEVers.V121
+    Private FEVersString As String
 
     Public Sub New()
         MyBase.New()
@@ -505,6 +506,32 @@ Public Class dllFE
         attr.Value = path1
         doc.DocumentElement.SetAttributeNode(attr)
         doc.Save(path)
+    End Sub
+    ''' <summary>
+    ''' A new open recordset for a code table: id, code, description and the versions of the
+    ''' format that the code is valid in (last and first; "" for no limit).
+    ''' </summary>
+    Private Function GetRecordset() As ADODB.Recordset
+        GetRecordset = New ADODB.Recordset()
+        With GetRecordset
+            .Fields.Append("ID", ADODB.DataTypeEnum.adInteger)
+            .Fields.Append("Codice", ADODB.DataTypeEnum.adVarChar, 10)
+            .Fields.Append("Descrizione", ADODB.DataTypeEnum.adVarChar, 526)
+            .Fields.Append("VersioneFine", ADODB.DataTypeEnum.adVarChar, 10)
+            .Fields.Append("VersioneInizio", ADODB.DataTypeEnum.adVarChar, 10)
+            .Open()
+        End With
+    End Function
+    Private Sub AddData(rs As ADODB.Recordset, id As Integer, code As String, description As String, s5 As String, s6 As String)
+        With rs
+            .AddNew()
+            .Fields("ID").Value = id
+            .Fields("Codice").Value = code
+            .Fields("Descrizione").Value = description
+            .Fields("VersioneFine").Value = s5
+            .Fields("VersioneInizio").Value = s6
+            .Update()
+        End With
     End Sub
     ''' <summary>
     ''' Code tables are returned as ADODB recordsets positioned on their first row.
