@@ -61,6 +61,17 @@ Module Program
             invoiceLines.MoveNext()
         End While
 
+        ' 005: a text compressed and back; a file packed into JSON and unpacked again.
+        Dim lan As New dllLanbemex.clsLanbemex()
+        Dim packed As String = lan.Compress("Lamiera S235 sp. 3 mm, 10 pezzi, taglio laser")
+        Console.WriteLine("005 Compress: " & packed & " -> DeCompress: " & lan.DeCompress(packed))
+        Dim packFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "lanbemex-example")
+        IO.File.WriteAllText(IO.Path.Combine(packFolder, "nota.txt"), "Consegna entro venerdi 12")
+        lan.FileConv2Json(IO.Path.Combine(packFolder, "nota.txt"), packFolder, "nota.json", False, dllLanbemex.clsLanbemex.EncodeMode.UTF8)
+        IO.Directory.CreateDirectory(IO.Path.Combine(packFolder, "out"))
+        Console.WriteLine("005 FileJson2TextFile: " & lan.FileJson2TextFile(IO.Path.Combine(packFolder, "nota.json"), IO.Path.Combine(packFolder, "out"), "", False) &
+                          " -> " & IO.File.ReadAllText(IO.Path.Combine(packFolder, "out", "nota.txt")))
+
         ' 006: the HCService at its fixed address keeps a laser, then takes a nesting file for it.
         Dim hc As New clsHypCut()
         Console.WriteLine("006 SaveLaserData: " & hc.SaveLaserData(1, "Laser1", "127.0.0.1", "/lasers/1", "", "ERP", "", ""))

@@ -433,7 +433,7 @@ Public Class clsLanbemex
                 Dim stringLines As String() = vContent64Orig.Split(ControlChars.CrLf)
 
                 Dim vFound As Boolean = False
-                Dim vSB As New Text.StringBuilder
+                Dim vSB As New StringBuilder
 
                 ' Keeps only the text inside known sections. A line containing one of the headers
                 ' opens a section and is kept trimmed. Inner lines are kept as they are. The first
@@ -875,8 +875,7 @@ Public Class clsLanbemex
                     SQL = "SELECT * "
                     SQL &= "FROM Anagrafica "
                     SQL &= "WHERE TAnag<3 "
-                    vTmp = OpenQuery_AccessDtReader(connStr, SQL, vTableName, vError)
-                    vRes = New DataTable
+                    vRes = OpenQuery_AccessDtReader(connStr, SQL, vTableName, vError)
 
                 Case LanbemexTables.Materiali
                     vRes = Nothing
@@ -1754,7 +1753,7 @@ Public Class clsLanbemex
         ' convert, so the call raises.
         Dim vTest As String = GetCurrentTime.ToString
 
-        Dim dtData As Date = DateSerial(Year(vTest), Month(vTest), Day(vTest))
+        Dim dtData As Date = DateSerial(Year(vTest), Month(vTest), Microsoft.VisualBasic.Day(vTest))
 
         Return dtData
 
