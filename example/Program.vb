@@ -72,6 +72,11 @@ Module Program
         Console.WriteLine("005 FileJson2TextFile: " & lan.FileJson2TextFile(IO.Path.Combine(packFolder, "nota.json"), IO.Path.Combine(packFolder, "out"), "", False) &
                           " -> " & IO.File.ReadAllText(IO.Path.Combine(packFolder, "out", "nota.txt")))
 
+        ' 005: one label filled from JSON and sent to the Zebra printer.
+        Dim template As String = IO.Path.Combine(packFolder, "etichetta.zpl")
+        IO.File.WriteAllText(template, "^XA" & vbCrLf & "^FO50,50^FDCodice <%CODICE%>^FS" & vbCrLf & "^FO50,100^FDPezzi <%QTA%>^FS" & vbCrLf & "^XZ")
+        Console.WriteLine("005 clsZebra.PrintLabel: " & New dllLanbemex.clsZebra().PrintLabel("127.0.0.1", template, "{""CODICE"":""LAM-01"",""QTA"":""12""}"))
+
         ' 006: the HCService at its fixed address keeps a laser, then takes a nesting file for it.
         Dim hc As New clsHypCut()
         Console.WriteLine("006 SaveLaserData: " & hc.SaveLaserData(1, "Laser1", "127.0.0.1", "/lasers/1", "", "ERP", "", ""))
