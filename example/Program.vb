@@ -76,6 +76,8 @@ Module Program
         Dim template As String = IO.Path.Combine(packFolder, "etichetta.zpl")
         IO.File.WriteAllText(template, "^XA" & vbCrLf & "^FO50,50^FDCodice <%CODICE%>^FS" & vbCrLf & "^FO50,100^FDPezzi <%QTA%>^FS" & vbCrLf & "^XZ")
         Console.WriteLine("005 clsZebra.PrintLabel: " & New dllLanbemex.clsZebra().PrintLabel("127.0.0.1", template, "{""CODICE"":""LAM-01"",""QTA"":""12""}"))
+        ' The host's configuration (App.config) points the part's InternetTimeSite at the date web site.
+        Console.WriteLine("005 GetInternetDate: " & lan.GetInternetDate().ToString("dd/MM/yyyy") & ", GetInternetTime: " & lan.GetInternetTime().ToString("HH:mm:ss") & " (UTC)")
 
         ' 006: the HCService at its fixed address keeps a laser, then takes a nesting file for it.
         Dim hc As New clsHypCut()

@@ -1771,7 +1771,7 @@ Public Class clsLanbemex
     Private Function GetCurrentTime() As DateTimeOffset?
         Try
             ' Any failure, including no network or a missing Date header, ends in Nothing.
-            Dim result As DateTimeOffset? = GetTimeFromSite("http://www.google.com")
+            Dim result As DateTimeOffset? = GetTimeFromSite(My.MySettings.Default.InternetTimeSite)
             If [result].HasValue Then Return [result]
 
         Catch

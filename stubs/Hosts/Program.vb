@@ -22,6 +22,8 @@ Module Program
         Console.WriteLine("Zebra printer     127.0.0.1:" & ZebraPrinter.DefaultPort & " (labels in " & ZebraPrinter.Start(ZebraPrinter.DefaultPort).Folder & ")")
         LabelPrintService.Start(LabelPrintService.DefaultSoapAddress, LabelPrintService.DefaultPostUrl)
         Console.WriteLine("label print       " & LabelPrintService.DefaultSoapAddress & " (SOAP), " & LabelPrintService.DefaultPostUrl & " (POST)")
+        DateSite.Start(DateSite.DefaultUrl)
+        Console.WriteLine("date web site     " & DateSite.DefaultUrl)
         Dim laserLog As String = IO.Path.Combine(IO.Path.GetTempPath(), "laser-machine.log")
         LaserMachine.Start(LaserMachine.DefaultPort, New IO.StreamWriter(laserLog, True))
         Console.WriteLine("laser machine     127.0.0.1:" & LaserMachine.DefaultPort & " (log in " & laserLog & ")")

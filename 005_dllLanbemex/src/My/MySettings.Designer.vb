@@ -31,5 +31,17 @@ Namespace My
                 Return CType(Me("dllLanbemex_localhost_ZebraWcf"),String)
             End Get
         End Property
+        
+        ''' <summary>
+        ''' The web site whose Date header gives GetInternetDate and GetInternetTime.
+        ''' </summary>
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://www.google.com")>  _
+        Public ReadOnly Property InternetTimeSite() As String
+            Get
+                Return CType(Me("InternetTimeSite"),String)
+            End Get
+        End Property
     End Class
 End Namespace

@@ -1,0 +1,39 @@
+' Stand-in for the public web site whose Date header part 005 reads in GetInternetDate and
+' GetInternetTime (the part's InternetTimeSite setting points at it): it answers every request with
+' a Date header holding its clock, the machine's own unless a time is set.
+Imports System.Net
+
+Public Class DateSite
+
+    Public Const DefaultUrl As String = "http://localhost:8095/"
+
+    ''' <summary>The time the Date header gives; Nothing for the current time.</summary>
+    Public Property FixedTime As DateTimeOffset?
+    Private ReadOnly listener As New HttpListener()
+
+    Public Shared Function Start(url As String) As DateSite
+        Dim site As New DateSite()
+        site.listener.Prefixes.Add(url)
+        site.listener.Start()
+        Dim serve As New Threading.Thread(
+            Sub()
+                Try
+                    Do
+                        Dim context As HttpListenerContext = site.listener.GetContext()
+                        Dim time As DateTimeOffset = If(site.FixedTime, DateTimeOffset.UtcNow)
+                        context.Response.Headers("Date") = time.UtcDateTime.ToString("r")
+                        context.Response.ContentLength64 = 0
+                        context.Response.Close()
+                    Loop
+                Catch ex As Exception
+                End Try
+            End Sub) With {.IsBackground = True}
+        serve.Start()
+        Return site
+    End Function
+
+    Public Sub [Stop]()
+        listener.Close()
+    End Sub
+
+End Class
