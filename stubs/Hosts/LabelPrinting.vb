@@ -27,8 +27,8 @@ Public Class ZebraPrinter
                     Do
                         Using client As TcpClient = printer.listener.AcceptTcpClient(), received As New MemoryStream()
                             client.GetStream().CopyTo(received)
+                            File.WriteAllBytes(Path.Combine(printer.Folder, "label-" & (printer.count + 1) & ".zpl"), received.ToArray())
                             printer.count += 1
-                            File.WriteAllBytes(Path.Combine(printer.Folder, "label-" & printer.count & ".zpl"), received.ToArray())
                         End Using
                     Loop
                 Catch ex As Exception

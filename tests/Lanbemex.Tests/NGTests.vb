@@ -3,8 +3,13 @@ Imports NGTables = dllLanbemex.clsLanbemex.NGTables
 
 ''' <summary>Part 005's MRP tables, read from MariaDB on this machine loaded with stubs/ng.sql.</summary>
 Public Class NGTests
-    Private Const ConnStr As String = "server=localhost;port=3306;user=mrp;password=mrp;database=ng;SslMode=Disabled;"
+    ''' <summary>No enlisting: the test runner's threads may carry a completed ambient transaction.</summary>
+    Private Const ConnStr As String = "server=localhost;port=3306;user=mrp;password=mrp;database=ng;SslMode=Disabled;AutoEnlist=false;"
     Private ReadOnly lan As New clsLanbemex()
+
+    Public Sub New()
+        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+    End Sub
 
     <Fact>
     Public Sub TablesAreRenamedToTheLanbemexColumns()
@@ -56,7 +61,7 @@ Public Class NGTests
 
     <Fact>
     Public Sub NothingListeningGivesAnEmptyTable()
-        Assert.Equal(0, lan.GetTableFromNG(NGTables.Clienti, "server=localhost;port=1;user=mrp;password=mrp;database=ng;SslMode=Disabled;").Rows.Count)
+        Assert.Equal(0, lan.GetTableFromNG(NGTables.Clienti, "server=127.0.0.1;port=1;user=mrp;password=mrp;database=ng;SslMode=Disabled;").Rows.Count)
     End Sub
 
 End Class
