@@ -151,3 +151,25 @@ Public Class LanbemexTests
     End Sub
 
 End Class
+
+''' <summary>Part 005's internet date and time, read from the date web site stand-in.</summary>
+Public Class InternetTimeTests
+
+    <Fact>
+    Public Sub DateAndTimeComeFromTheDateHeader()
+        ' The host's App.config points the part's InternetTimeSite setting at a site; a test run reads
+        ' testhost's configuration, so the setting is pointed at the stand-in here.
+        Dim settings As Global.System.Configuration.ApplicationSettingsBase = CType(Type.GetType("dllLanbemex.My.MySettings, dllLanbemex").GetProperty("Default").GetValue(Nothing), Global.System.Configuration.ApplicationSettingsBase)
+        settings("InternetTimeSite") = "http://localhost:18095/"
+        Dim site As DateSite = DateSite.Start("http://localhost:18095/")
+        Try
+            site.FixedTime = New DateTimeOffset(2024, 5, 10, 14, 30, 15, TimeSpan.Zero)
+            Dim lan As New clsLanbemex()
+            Assert.Equal(#5/10/2024#, lan.GetInternetDate())
+            Assert.Equal(New TimeSpan(14, 30, 15), lan.GetInternetTime().TimeOfDay)
+        Finally
+            site.Stop()
+        End Try
+    End Sub
+
+End Class
