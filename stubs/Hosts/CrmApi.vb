@@ -14,22 +14,11 @@ Public Class CrmApi
     Public ReadOnly Contracts As New Dictionary(Of String, List(Of Dictionary(Of String, Object)))
     ''' <summary>The items to invoice: codiceLanbemex, codArt, Description, qta, um, costoUnitario.</summary>
     Public ReadOnly Items As New List(Of Dictionary(Of String, String))
-    Private ReadOnly listener As New HttpListener()
+    Private listener As HttpListener
 
     Public Shared Function Start(url As String) As CrmApi
         Dim api As New CrmApi()
-        api.listener.Prefixes.Add(url)
-        api.listener.Start()
-        Dim serve As New Threading.Thread(
-            Sub()
-                Try
-                    Do
-                        api.Answer(api.listener.GetContext())
-                    Loop
-                Catch ex As Exception
-                End Try
-            End Sub) With {.IsBackground = True}
-        serve.Start()
+        api.listener = ServeHttp(url, AddressOf api.Answer)
         Return api
     End Function
 

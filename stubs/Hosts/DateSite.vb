@@ -9,26 +9,17 @@ Public Class DateSite
 
     ''' <summary>The time the Date header gives; Nothing for the current time.</summary>
     Public Property FixedTime As DateTimeOffset?
-    Private ReadOnly listener As New HttpListener()
+    Private listener As HttpListener
 
     Public Shared Function Start(url As String) As DateSite
         Dim site As New DateSite()
-        site.listener.Prefixes.Add(url)
-        site.listener.Start()
-        Dim serve As New Threading.Thread(
-            Sub()
-                Try
-                    Do
-                        Dim context As HttpListenerContext = site.listener.GetContext()
-                        Dim time As DateTimeOffset = If(site.FixedTime, DateTimeOffset.UtcNow)
-                        context.Response.Headers("Date") = time.UtcDateTime.ToString("r")
-                        context.Response.ContentLength64 = 0
-                        context.Response.Close()
-                    Loop
-                Catch ex As Exception
-                End Try
-            End Sub) With {.IsBackground = True}
-        serve.Start()
+        site.listener = ServeHttp(url,
+            Sub(context)
+                Dim time As DateTimeOffset = If(site.FixedTime, DateTimeOffset.UtcNow)
+                context.Response.Headers("Date") = time.UtcDateTime.ToString("r")
+                context.Response.ContentLength64 = 0
+                context.Response.Close()
+            End Sub)
         Return site
     End Function
 

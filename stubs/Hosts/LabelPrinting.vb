@@ -67,28 +67,19 @@ Public Class LabelPrintService
     ''' <summary>The ZPL of every label printed, in order.</summary>
     Public ReadOnly Printed As New List(Of String)
     Private host As ServiceHost
-    Private ReadOnly listener As New HttpListener()
+    Private listener As HttpListener
 
     Public Shared Function Start(soapAddress As String, postUrl As String) As LabelPrintService
         Dim service As New LabelPrintService()
         service.host = OpenHost(service, GetType(IZebraWcf), soapAddress)
-        service.listener.Prefixes.Add(postUrl)
-        service.listener.Start()
-        Dim serve As New Threading.Thread(
-            Sub()
-                Try
-                    Do
-                        Dim context As HttpListenerContext = service.listener.GetContext()
-                        Dim body As String = New StreamReader(context.Request.InputStream).ReadToEnd()
-                        Dim reply As Byte() = Encoding.UTF8.GetBytes(service.Keep(FromBase64(FromBase64(body))))
-                        context.Response.ContentLength64 = reply.Length
-                        context.Response.OutputStream.Write(reply, 0, reply.Length)
-                        context.Response.Close()
-                    Loop
-                Catch ex As Exception
-                End Try
-            End Sub) With {.IsBackground = True}
-        serve.Start()
+        service.listener = ServeHttp(postUrl,
+            Sub(context)
+                Dim body As String = New StreamReader(context.Request.InputStream).ReadToEnd()
+                Dim reply As Byte() = Encoding.UTF8.GetBytes(service.Keep(FromBase64(FromBase64(body))))
+                context.Response.ContentLength64 = reply.Length
+                context.Response.OutputStream.Write(reply, 0, reply.Length)
+                context.Response.Close()
+            End Sub)
         Return service
     End Function
 

@@ -12,6 +12,27 @@ Module Program
         Return host
     End Function
 
+    ''' <summary>
+    ''' Serves url on a thread of its own, handing each request to answer, until the listener returned
+    ''' is closed.
+    ''' </summary>
+    Public Function ServeHttp(url As String, answer As Action(Of Net.HttpListenerContext)) As Net.HttpListener
+        Dim listener As New Net.HttpListener()
+        listener.Prefixes.Add(url)
+        listener.Start()
+        Dim serve As New Threading.Thread(
+            Sub()
+                Try
+                    Do
+                        answer(listener.GetContext())
+                    Loop
+                Catch ex As Exception
+                End Try
+            End Sub) With {.IsBackground = True}
+        serve.Start()
+        Return listener
+    End Function
+
     Sub Main()
         Console.WriteLine("licence server    " & LicenceServer.Start(LicenceServer.DefaultAddress).BaseAddresses(0).ToString())
         Console.WriteLine("shipment service  " & ShipmentService.Start(ShipmentService.DefaultAddress).BaseAddresses(0).ToString())
