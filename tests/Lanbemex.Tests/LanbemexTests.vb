@@ -3,6 +3,9 @@ Imports System.IO
 Imports System.Windows.Forms
 Imports dllLanbemex
 
+' libgdiplus crashes when two threads measure text at once (WinForms controls built by tests side by side).
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Part 005's clsLanbemex: compression, files packed as JSON, helpers, images and recordsets.</summary>
 Public Class LanbemexTests
     Private ReadOnly lan As New clsLanbemex()

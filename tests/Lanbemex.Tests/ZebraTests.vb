@@ -72,8 +72,8 @@ Public Class ZebraTests
         Assert.Equal("^XA^FDuno^FS^XZ", standIns.Service.Printed.Last())
         Assert.Equal("OK", lan.PrintLabel2(SoapAddress, "^XA^FDdue^FS^XZ"))
         Assert.Equal("^XA^FDdue^FS^XZ", standIns.Service.Printed.Last())
-        Assert.NotEqual("OK", lan.PrintLabel2("http://localhost:18095/ZebraWcf/", "^XA^XZ"))
-        Assert.NotEqual("", lan.PrintLabel("http://localhost:18095/print/", "^XA^XZ"))
+        Assert.NotEqual("OK", lan.PrintLabel2("http://localhost:1/ZebraWcf/", "^XA^XZ"))
+        Assert.NotEqual("", lan.PrintLabel("http://localhost:1/print/", "^XA^XZ"))
     End Sub
 
 End Class
