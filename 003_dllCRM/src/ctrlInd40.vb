@@ -46,18 +46,7 @@ Public Class ctrlInd40
 
     Function AddRobotSald(IDMachine As Short, LaserName As String, IPLaser As String, FilePath As String, Optional Data As String = "") As String
 
-        Dim gidaclient As ServiceReference1.SvcInd40Client = GetServiceReference()
-        Try
-            Dim risp As String = gidaclient.AddRobotSald(IDMachine, LaserName, IPLaser, FilePath, Data)
-            Dim dr_result As Dictionary(Of String, Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(risp)
-            If dr_result("success") Then
-                Return "OK#" + risp
-            Else
-                Return "KO#" & dr_result("error_message")
-            End If
-        Catch ex As Exception
-            Return "ERROR#" + ex.Message
-        End Try
+        Return AddMachine(Function(gidaclient) gidaclient.AddRobotSald(IDMachine, LaserName, IPLaser, FilePath, Data))
     End Function
     ''' <summary>
     ''' Returns "OK#" plus the whole JSON reply, "KO#" plus the service error_message, or "ERROR#"
@@ -66,9 +55,16 @@ Public Class ctrlInd40
     ''' </summary>
     Function AddLaser(IDMachine As Short, LaserName As String, IPLaser As String, FilePath As String, Port As Short, TimeOut As Short) As String
 
+        Return AddMachine(Function(gidaclient) gidaclient.AddLaserPenta(IDMachine, LaserName, IPLaser, FilePath, Port, TimeOut))
+
+    End Function
+
+    ''' <summary>Sends one machine to the service through add and reads its reply as AddLaser describes.</summary>
+    Private Function AddMachine(add As Func(Of ServiceReference1.SvcInd40Client, String)) As String
+
         Dim gidaclient As ServiceReference1.SvcInd40Client = GetServiceReference()
         Try
-            Dim risp As String = gidaclient.AddLaserPenta(IDMachine, LaserName, IPLaser, FilePath, Port, TimeOut)
+            Dim risp As String = add(gidaclient)
             Dim dr_result As Dictionary(Of String, Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(risp)
             ' A reply without a "success" key throws here, and the Catch turns that into "ERROR#".
             If dr_result("success") Then

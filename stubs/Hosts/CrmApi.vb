@@ -1,7 +1,6 @@
 ' Stand-in for the CRM web API that part 003's ctrlCRM posts to (GetContracts, GetCRM4Fatt): it
 ' decodes the request body (Base64 of the JSON envelope with username, password and data) and
 ' answers from the contracts and the items to invoice that it keeps.
-Imports System.IO
 Imports System.Net
 Imports System.Text
 Imports Newtonsoft.Json
@@ -26,10 +25,9 @@ Public Class CrmApi
         listener.Close()
     End Sub
 
-    Private Sub Answer(context As HttpListenerContext)
+    Private Function Answer(body As String, response As HttpListenerResponse) As String
         Dim reply As String
         Try
-            Dim body As String = New StreamReader(context.Request.InputStream).ReadToEnd()
             Dim envelope = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(Encoding.UTF8.GetString(Convert.FromBase64String(body)))
             Dim data = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(envelope("data"))
             SyncLock Contracts
@@ -43,14 +41,11 @@ Public Class CrmApi
                 End If
             End SyncLock
         Catch ex As Exception
-            context.Response.StatusCode = 400
+            response.StatusCode = 400
             reply = ex.Message
         End Try
-        Dim bytes As Byte() = Encoding.UTF8.GetBytes(reply)
-        context.Response.ContentType = "application/json"
-        context.Response.ContentLength64 = bytes.Length
-        context.Response.OutputStream.Write(bytes, 0, bytes.Length)
-        context.Response.Close()
-    End Sub
+        response.ContentType = "application/json"
+        Return reply
+    End Function
 
 End Class

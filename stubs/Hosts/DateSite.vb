@@ -14,12 +14,11 @@ Public Class DateSite
     Public Shared Function Start(url As String) As DateSite
         Dim site As New DateSite()
         site.listener = ServeHttp(url,
-            Sub(context)
+            Function(body, response)
                 Dim time As DateTimeOffset = If(site.FixedTime, DateTimeOffset.UtcNow)
-                context.Response.Headers("Date") = time.UtcDateTime.ToString("r")
-                context.Response.ContentLength64 = 0
-                context.Response.Close()
-            End Sub)
+                response.Headers("Date") = time.UtcDateTime.ToString("r")
+                Return ""
+            End Function)
         Return site
     End Function
 

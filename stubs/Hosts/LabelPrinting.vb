@@ -72,14 +72,7 @@ Public Class LabelPrintService
     Public Shared Function Start(soapAddress As String, postUrl As String) As LabelPrintService
         Dim service As New LabelPrintService()
         service.host = OpenHost(service, GetType(IZebraWcf), soapAddress)
-        service.listener = ServeHttp(postUrl,
-            Sub(context)
-                Dim body As String = New StreamReader(context.Request.InputStream).ReadToEnd()
-                Dim reply As Byte() = Encoding.UTF8.GetBytes(service.Keep(FromBase64(FromBase64(body))))
-                context.Response.ContentLength64 = reply.Length
-                context.Response.OutputStream.Write(reply, 0, reply.Length)
-                context.Response.Close()
-            End Sub)
+        service.listener = ServeHttp(postUrl, Function(body, response) service.Keep(FromBase64(FromBase64(body))))
         Return service
     End Function
 

@@ -13,10 +13,11 @@ Module Program
     End Function
 
     ''' <summary>
-    ''' Serves url on a thread of its own, handing each request to answer, until the listener returned
-    ''' is closed.
+    ''' Serves url on a thread of its own until the listener returned is closed: answer gets each
+    ''' request's body and the response (for its headers and status), and what it returns is sent back
+    ''' as UTF-8.
     ''' </summary>
-    Public Function ServeHttp(url As String, answer As Action(Of Net.HttpListenerContext)) As Net.HttpListener
+    Public Function ServeHttp(url As String, answer As Func(Of String, Net.HttpListenerResponse, String)) As Net.HttpListener
         Dim listener As New Net.HttpListener()
         listener.Prefixes.Add(url)
         listener.Start()
@@ -24,7 +25,11 @@ Module Program
             Sub()
                 Try
                     Do
-                        answer(listener.GetContext())
+                        Dim context As Net.HttpListenerContext = listener.GetContext()
+                        Dim reply As Byte() = Text.Encoding.UTF8.GetBytes(answer(New IO.StreamReader(context.Request.InputStream).ReadToEnd(), context.Response))
+                        context.Response.ContentLength64 = reply.Length
+                        context.Response.OutputStream.Write(reply, 0, reply.Length)
+                        context.Response.Close()
                     Loop
                 Catch ex As Exception
                 End Try

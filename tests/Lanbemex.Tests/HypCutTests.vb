@@ -29,12 +29,6 @@ Public Class HypCutTests
         Return Convert.ToBase64String(Encoding.UTF8.GetBytes(text))
     End Function
 
-    Private Shared Function TempFolder() As String
-        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(path)
-        Return path
-    End Function
-
     <Fact>
     Public Sub SendNestingFileReachesTheLaser()
         Dim vError As String = Nothing
@@ -62,7 +56,7 @@ Public Class HypCutTests
 
     <Fact>
     Public Sub JobResultFilesBecomeRecordsets()
-        Dim folder As String = TempFolder()
+        Dim folder As String = Ind40Tests.TempFolder()
         File.WriteAllText(Path.Combine(folder, "jobres1.dat"), Base64(
             "{""Job"":[{""JobName"":""J1"",""FileName"":""a.nc"",""Count"":2,""IDMachine"":1,""IDStatus"":3,""Status"":""Done"",""RunningTime"":""00:12:30""}]," &
             """JobDett"":[{""IDDett"":5,""JobName"":""J1"",""JobID"":7,""DateAndTime"":""2024-05-06T10:20:30"",""Type"":""T"",""Key"":""K"",""Value"":""V"",""ExtraData"":""""}," &
@@ -91,7 +85,7 @@ Public Class HypCutTests
         Call New clsHypCut().GetJobDataDett(Path.Combine(Path.GetTempPath(), "no-such-folder"), vMsg)
         Assert.Contains("""PathNameExist"":""FALSE""", vMsg)
 
-        Dim folder As String = TempFolder()
+        Dim folder As String = Ind40Tests.TempFolder()
         File.WriteAllText(Path.Combine(folder, "jobres1.dat"), Base64("{""Job"":[]}"))
         Assert.Equal(0, New clsHypCut().GetJobDataDett(folder, vMsg).RecordCount)
         Assert.Contains("""ERROR"":", vMsg)
@@ -99,7 +93,7 @@ Public Class HypCutTests
 
     <Fact>
     Public Sub Utf8FilesAreRead()
-        Dim file As String = Path.Combine(TempFolder(), "conf.nrp2")
+        Dim file As String = Path.Combine(Ind40Tests.TempFolder(), "conf.nrp2")
         IO.File.WriteAllText(file, "Lamiera àèì €", New UTF8Encoding(True))
         Assert.Equal("Lamiera àèì €", New clsHypCut().ReadNRP2File(file))
         Assert.Equal("Lamiera àèì €", New clsHypCut().GetFileConfigContent(file))
