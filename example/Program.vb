@@ -21,6 +21,8 @@ Module Program
         Console.WriteLine("002 GetLanbemexLic: """ & lic.GetLanbemexLic("pi", "ll") & """ (refused)")
 
         ' 003: ctrlInd40 adds a laser to the Industry 4.0 job service, lists the lasers, removes it.
+        ' This thread runs no message loop, so the controls must not install a WinForms context on it.
+        Windows.Forms.WindowsFormsSynchronizationContext.AutoInstall = False
         Dim ind40 As New dllCRM.ctrlInd40()
         Console.WriteLine("003 AddLaser: " & ind40.AddLaser(1, "Laser1", "127.0.0.1", IO.Path.GetTempPath(), 8080, 30))
         Dim lasers As ADODB.Recordset = ind40.GetLasers()
@@ -43,6 +45,17 @@ Module Program
         Console.WriteLine("003 GetFileData OK: " & stat.Fields("OK").Value)
         Console.WriteLine(IO.File.ReadAllText(IO.Path.Combine(jobFolder, "part1.txt")))
         Console.WriteLine("003 RemoveLaser: " & ind40.RemoveLaser(1))
+
+        ' 003: ctrlCRM reads a customer's contracts and the items to invoice from the CRM web API.
+        Dim crm As New dllCRM.ctrlCRM()
+        Console.WriteLine("003 GetContracts 001000042: " & crm.GetContracts("http://localhost:9941/crm/", "001000042"))
+        Dim items As ADODB.Recordset = crm.GetCRM4Fatt("http://localhost:9941/crm/")
+        items.MoveFirst()
+        While Not items.EOF
+            Console.WriteLine("003 GetCRM4Fatt: " & items.Fields("TAnag").Value & "/" & items.Fields("CAnag").Value & " " & items.Fields("DArt").Value & " " &
+                              items.Fields("Qta").Value & " " & items.Fields("um").Value & " x " & items.Fields("Costo").Value)
+            items.MoveNext()
+        End While
 
         ' 004: a one-line invoice written as FatturaPA XML, loaded back and read as a recordset.
         Dim fe As New dllFE.dllFE()

@@ -597,9 +597,8 @@ Public Module ResultSimulator
     End Sub
 
 
-    Private Sub EmitPauseResume(lines As List(Of String), baseTime As DateTime, endLimit As DateTime, rnd As Random, dtFmt As String)
+    Private Sub EmitPauseResume(lines As List(Of String), ByRef t As DateTime, endLimit As DateTime, rnd As Random, dtFmt As String)
 
-        Dim t As DateTime = baseTime               ' tempo corrente del job simulato
         ' Status 50 is written first, then 100 and then 70 with program status 2, each 2–5 seconds
         ' apart. A step reaching endLimit drops that record and every record after it.
         lines.Add(ToFlatJson(New With {.MachineStatus = 50, .DateTime = t.ToString(dtFmt, ItCulture)}))

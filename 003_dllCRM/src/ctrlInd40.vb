@@ -472,11 +472,14 @@ Public Class ctrlInd40
         Try
             result = gidaclient.GetFileJobs(vIDMachine)
             ' Each call overwrites c:\pcinst\sr.txt with the raw reply, or with the error text
-            ' when the call fails. If c:\pcinst is missing, the write in the Catch throws to the
-            ' caller.
+            ' when the call fails. If c:\pcinst is missing, nothing is written.
             System.IO.File.WriteAllText("c:\pcinst\sr.txt", result)
         Catch ex As Exception
-            System.IO.File.WriteAllText("c:\pcinst\sr.txt", ex.Message)
+            Try
+                System.IO.File.WriteAllText("c:\pcinst\sr.txt", ex.Message)
+            Catch ex2 As Exception
+
+            End Try
         End Try
 
         Dim rcsR As ADODB.Recordset = New ADODB.Recordset
@@ -959,7 +962,7 @@ Public Class ctrlInd40
             ' This matches what AddCommesseREM builds: 1234 and 5 give "0000001234-0005". Any
             ' other length falls back to vCommessa, with detail "0001" in test mode and "0000"
             ' otherwise.
-            If str.Length = 15 Then arrStr = str.Split("-") Else arrStr = New String() {Format(vCommessa, "0000000000"), IIf(TestMode, "0001", "0000")}
+            If str.Length = 15 Then arrStr = str.Split("-") Else arrStr = New String() {Format(CLng(vCommessa), "0000000000"), IIf(TestMode, "0001", "0000")}
 
             rcsR.AddNew()
             For i As Int16 = 0 To rcsR.Fields.Count - 1

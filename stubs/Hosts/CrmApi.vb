@@ -21,6 +21,17 @@ Public Class CrmApi
         Return api
     End Function
 
+    ''' <summary>Adds the contracts and the items to invoice of a data file such as stubs/crm.json.</summary>
+    Public Sub Load(path As String)
+        Dim data As Linq.JObject = Linq.JObject.Parse(IO.File.ReadAllText(path))
+        SyncLock Contracts
+            For Each held In data("contracts").ToObject(Of Dictionary(Of String, List(Of Dictionary(Of String, Object))))()
+                Contracts(held.Key) = held.Value
+            Next
+            Items.AddRange(data("items").ToObject(Of List(Of Dictionary(Of String, String)))())
+        End SyncLock
+    End Sub
+
     Public Sub [Stop]()
         listener.Close()
     End Sub

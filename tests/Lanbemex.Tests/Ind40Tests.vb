@@ -62,7 +62,6 @@ Public Class Ind40Tests
         File.WriteAllText(source, "G01 X1")
         File.WriteAllText(Path.Combine(laserFolder, "free.nc"), "G01")
         File.WriteAllText(Path.Combine(laserFolder, "linked.nc"), "G01")
-        Directory.CreateDirectory(Path.Combine("c:", "pcinst"))
         ind40.AddLaser(21, "Laser21", "127.0.0.1", laserFolder, 8080, 30)
 
         Dim sent As String = ind40.SendFileJob(source, 21, "erp", 0, False, "127.0.0.1")
@@ -113,15 +112,19 @@ Public Class Ind40Tests
         Assert.False(ind40.LinkMachineRemToLANBEMEX(31, 9, 39))
         Assert.True(ind40.AddCommesseREM(31, 1234, 5, "PRG31", 10))
         Assert.True(ind40.AddCommesseREM(31, New List(Of Dictionary(Of String, Object)) From {
-            New Dictionary(Of String, Object) From {{"commessa", "0000001234-0006"}, {"codtesto", "PRG32"}, {"quantita", 2}}}))
+            New Dictionary(Of String, Object) From {{"commessa", "0000001234-0006"}, {"codtesto", "PRG32"}, {"quantita", 2}},
+            New Dictionary(Of String, Object) From {{"commessa", "1234"}, {"codtesto", "PRG32"}, {"quantita", 1}}}))
 
         Dim work As ADODB.Recordset = ind40.GetDataFromCommesseREM(39, "1234", False)
-        Assert.Equal(2, work.RecordCount)
+        Assert.Equal(3, work.RecordCount)
         work.MoveFirst()
         Assert.Equal(1234L, work.Fields("IDCommessa").Value)
         Assert.Equal(5, work.Fields("IDCommessaDett").Value)
         Assert.Equal("na", work.Fields("NomeUtente").Value)
         Assert.Equal(10, work.Fields("PezziProdotti").Value)
+        work.Filter = "IDCommessaDett=0"
+        Assert.Equal(1, work.RecordCount)
+        Assert.Equal(1234L, work.Fields("IDCommessa").Value)
 
         Assert.Equal(2, ind40.GetTableProgrammiREM(39).RecordCount)
         Dim dest As String = TempFolder()

@@ -125,8 +125,12 @@ Public Class StatisticsTests
         Dim head As JObject = JObject.Parse(lines(0))
         Assert.Equal("Penta", head("MachineType").Value(Of String))
         Assert.Equal("a.nc", head("CurrentProgram").Value(Of String))
-        Dim last As Date = Date.ParseExact(JObject.Parse(lines.Last())("DateTime").Value(Of String), "dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
-        Assert.InRange(last, ini, ini.AddMinutes(3))
+        Dim stamps As List(Of Date) = lines.Select(Function(l) Date.ParseExact(JObject.Parse(l)("DateTime").Value(Of String), "dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture)).ToList()
+        Assert.Contains(lines, Function(l) l.Contains("""MachineStatus"":50"))
+        For i As Integer = 1 To stamps.Count - 1
+            Assert.True(stamps(i) >= stamps(i - 1), lines(i))
+        Next
+        Assert.InRange(stamps.Last(), ini, ini.AddMinutes(3))
         ' An inverted window becomes ten minutes from the start.
         Dim inverted As String = ResultSimulator.SimulateSingleResult("Penta", "L1", "b.nc", ini, ini.AddMinutes(-1))
         Assert.Contains(ini.AddMinutes(9).ToString("dd/MM/yyyy HH:mm"), inverted)
