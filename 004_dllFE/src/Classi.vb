@@ -189,7 +189,7 @@ Public Class DatiFattureCollegate
     ''' element. A list left as Nothing writes nothing.
     ''' </summary>
     <XmlElement(ElementName:="RiferimentoNumeroLinea")>
-    Public Property RiferimentoNumeroLinea As List(Of String) = Nothing
+    Public RiferimentoNumeroLinea As List(Of String) = Nothing
     Public IdDocumento As String
     ''' <summary>
     ''' Members left as Nothing are omitted from the serialized XML, so optional fields only appear
@@ -204,7 +204,7 @@ End Class
 
 Public Class DatiContratto
     <XmlElement(ElementName:="RiferimentoNumeroLinea")>
-    Public Property RiferimentoNumeroLinea As List(Of String) = Nothing
+    Public RiferimentoNumeroLinea As List(Of String) = Nothing
     Public IdDocumento As String
     Public Data As String = Nothing
     Public NumItem As String = Nothing
@@ -215,7 +215,7 @@ End Class
 
 Public Class DatiConvenzione
     <XmlElement(ElementName:="RiferimentoNumeroLinea")>
-    Public Property RiferimentoNumeroLinea As List(Of String) = Nothing
+    Public RiferimentoNumeroLinea As List(Of String) = Nothing
     Public IdDocumento As String
     Public Data As String = Nothing
     Public NumItem As String = Nothing

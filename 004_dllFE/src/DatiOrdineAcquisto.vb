@@ -5,7 +5,7 @@ Public Class DatiOrdineAcquisto
     ''' writes none.
     ''' </summary>
     <XmlElement("RiferimentoNumeroLinea")>
-    Public Property RiferimentoNumeroLinea As List(Of String) = Nothing
+    Public RiferimentoNumeroLinea As List(Of String) = Nothing
     Public IdDocumento As String
     Public Data As String = Nothing
     Public NumItem As String = Nothing

@@ -19,7 +19,7 @@ Public Class FETests
             .TipoDocumento = "TD01", .Divisa = "EUR", .Data = "2024-05-10", .Numero = "42", .ImportoTotaleDocumento = "183.00"}},
             .DatiBeniServizi = New DatiBeniServizi()}
         fe.AddDettaglioLinee2DatiBeniServizi(body.DatiBeniServizi, New DettaglioLinee With {.NumeroLinea = "1", .CodiceArticolo = New CodiceArticolo With {.CodiceTipo = "INT", .CodiceValore = "LAM-01"},
-            .Descrizione = "Taglio laser dell’acciaio", .Quantita = "2.50", .PrezzoUnitario = "40.00", .PrezzoTotale = "100.00", .AliquotaIVA = "22.00"})
+            .Descrizione = "Taglio laser " & ChrW(&H201C) & "fibra" & ChrW(&H201D) & " dell’acciaio", .Quantita = "2.50", .PrezzoUnitario = "40.00", .PrezzoTotale = "100.00", .AliquotaIVA = "22.00"})
         fe.AddDettaglioLinee2DatiBeniServizi(body.DatiBeniServizi, New DettaglioLinee With {.NumeroLinea = "2", .Descrizione = "Piegatura", .PrezzoUnitario = "50.00", .PrezzoTotale = "50.00", .AliquotaIVA = "22.00"})
         fe.AddDatiRiepilogo2DatiBeniServizi(body.DatiBeniServizi, New DatiRiepilogo With {.AliquotaIVA = "22.00", .ImponibileImporto = "150.00", .Imposta = "33.00", .EsigibilitaIVA = "I"})
         Dim payment As New DatiPagamento With {.CondizioniPagamento = "TP01"}
@@ -57,13 +57,14 @@ Public Class FETests
         Assert.Contains("<p:FatturaElettronica", text)
         Assert.Contains("versione=""FPR12""", text)
         Assert.Contains("<FormatoAttachment>.pdf</FormatoAttachment>", text)
+        Assert.Matches("<DatiOrdineAcquisto>\s*<RiferimentoNumeroLinea>1</RiferimentoNumeroLinea>\s*<RiferimentoNumeroLinea>2</RiferimentoNumeroLinea>\s*<IdDocumento>ORD-7<", text)
 
         Dim loaded As FatturaElettronica = fe.LoadFE(xml)
         Assert.Equal({"1", "2"}, loaded.FatturaElettronicaBody.DatiGenerali.DatiOrdineAcquisto(0).RiferimentoNumeroLinea)
 
         Dim lines As ADODB.Recordset = fe.GetDettaglioFE(loaded, 9)
         Assert.Equal(2, lines.RecordCount)
-        Assert.Equal("Taglio laser dell'acciaio", lines.Fields("Descr").Value)
+        Assert.Equal("Taglio laser ""fibra"" dell'acciaio", lines.Fields("Descr").Value)
         Assert.Equal(2.5, lines.Fields("Qta").Value)
         lines.MoveNext()
         Assert.Equal("", lines.Fields("Codice").Value)
