@@ -117,6 +117,7 @@ Public Class clsLanbemex
                 ' Lettura della risposta del server web
                 Dim reader As StreamReader = New StreamReader(requestStream)
                 vRes = reader.ReadToEnd()
+                response.Close()
 
             Catch ex As System.Net.WebException
                 vRes = ex.Message
@@ -942,7 +943,7 @@ Public Class clsLanbemex
                     If Anno = 0 Then
                         SQL = "SELECT * FROM `MaterialeMrp`"
                     Else
-                        SQL = "SELECT MaterialeMrp.numrapportino, MaterialeMrp.materiale, MaterialeMrp.quantita, MaterialeMrp.importounitario, MaterialeMrp.nserie, MaterialeMrp.nominativo AS ragsoc1, MaterialeMrp.pivacliente AS PartitaIVA "
+                        SQL = "SELECT MaterialeMrp.numrapportino, MaterialeMrp.materiale, MaterialeMrp.quantita, MaterialeMrp.importounitario, MaterialeMrp.nserie, MaterialeMrp.nominativo, MaterialeMrp.pivacliente "
                         SQL &= "FROM RapportiniMrp INNER JOIN MaterialeMrp ON RapportiniMrp.numrapportino = MaterialeMrp.numrapportino "
                         ' anno and mese are compared as text with the month zero-padded, so Mese =
                         ' 3 matches '03'.
@@ -1784,6 +1785,7 @@ Public Class clsLanbemex
         Dim result As WebRequest = WebRequest.Create(site)
         Dim response As WebResponse = result.GetResponse()
         Dim dateString As String = response.Headers("date")
+        response.Close()
         ' The header is parsed in the invariant culture with its fixed English day and month
         ' names, and the GMT suffix is taken as UTC.
         Dim dateTime As DateTimeOffset = DateTimeOffset.ParseExact(dateString, "ddd, dd MMM yyyy HH:mm:ss 'GMT'", System.Globalization.CultureInfo.InvariantCulture.DateTimeFormat, DateTimeStyles.AssumeUniversal)

@@ -170,6 +170,8 @@ Public Class InternetTimeTests
             Dim lan As New clsLanbemex()
             Assert.Equal(#5/10/2024#, lan.GetInternetDate())
             Assert.Equal(New TimeSpan(14, 30, 15), lan.GetInternetTime().TimeOfDay)
+            site.FixedTime = New DateTimeOffset(2024, 5, 11, 8, 0, 0, TimeSpan.Zero)
+            Assert.Equal(#5/11/2024#, lan.GetInternetDate())
         Finally
             site.Stop()
         End Try

@@ -44,6 +44,10 @@ Public Class NGTests
                 Dim materiale As DataTable = lan.GetTableFromNG(NGTables.Materiali, ConnStr)
                 Assert.Equal(85.5, materiale.Rows(0)("importo"))
                 Assert.Equal("Rossi Srl", materiale.Rows(0)("ragsoc1"))
+                materiale = lan.GetTableFromNG(NGTables.Materiali, ConnStr, Anno:=2024, Mese:=6)
+                Assert.Equal(1, materiale.Rows.Count)
+                Assert.Equal({"Olio idraulico", "Bianchi Spa", "09876543210"}, {materiale.Rows(0)("materiale"), materiale.Rows(0)("ragsoc1"), materiale.Rows(0)("partitaiva")})
+                Assert.Equal(12.0, materiale.Rows(0)("importo"))
 
                 Dim canoni As DataTable = lan.GetTableFromNG(NGTables.Canoni, ConnStr, Mese:=7)
                 Assert.Equal(1, canoni.Rows.Count)
@@ -65,6 +69,9 @@ Public Class NGTests
                 rs.MoveFirst()
                 Assert.Equal("Rossi Srl", rs.Fields("ragsoc1").Value)
                 Assert.Equal(#5/14/2024#, rs.Fields("data").Value)
+                Dim canoni As ADODB.Recordset = lan.GetADORSetFromNG(NGTables.Canoni, ConnStr)
+                Assert.Equal(2, canoni.RecordCount)
+                Assert.Equal({1, 0, 0, 0, 0, 0, 1, 0, 0, 0, 0, 0}, Enumerable.Range(1, 12).Select(Function(m) CInt(canoni.Fields(m.ToString("00")).Value)))
             End Sub)
     End Sub
 

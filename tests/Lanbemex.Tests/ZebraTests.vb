@@ -68,8 +68,10 @@ Public Class ZebraTests
     <Fact>
     Public Sub PrintServiceTakesTheLabel()
         Dim lan As New clsLanbemex()
-        Assert.Equal("Printed label " & (standIns.Service.Printed.Count + 1), lan.PrintLabel(PostUrl, "^XA^FDuno^FS^XZ"))
-        Assert.Equal("^XA^FDuno^FS^XZ", standIns.Service.Printed.Last())
+        For Each label As String In {"^XA^FDuno^FS^XZ", "^XA^FDtre^FS^XZ", "^XA^FDquattro^FS^XZ"}
+            Assert.Equal("Printed label " & (standIns.Service.Printed.Count + 1), lan.PrintLabel(PostUrl, label))
+            Assert.Equal(label, standIns.Service.Printed.Last())
+        Next
         Assert.Equal("OK", lan.PrintLabel2(SoapAddress, "^XA^FDdue^FS^XZ"))
         Assert.Equal("^XA^FDdue^FS^XZ", standIns.Service.Printed.Last())
         Assert.NotEqual("OK", lan.PrintLabel2("http://localhost:1/ZebraWcf/", "^XA^XZ"))
