@@ -318,6 +318,7 @@ Public Class clsZebra
         Dim fileName As String = vFileName
         img = Image.FromFile(fileName)
         Dim bmp As New Bitmap(img)
+        If bmp.HorizontalResolution = 0 Then bmp.SetResolution(96, 96)
         ' Physical size comes from the file's DPI, so the same pixels with a different stored DPI
         ' print at a different size.
         Dim widthCm As Double = bmp.Width / bmp.HorizontalResolution * 2.54
@@ -351,7 +352,7 @@ Public Class clsZebra
         Dim bmp1 As Bitmap = edged.Clone(New Rectangle(0, 0, edged.Width, edged.Height), System.Drawing.Imaging.PixelFormat.Format1bppIndexed)
         ' The PNG is sent exactly as saved, so the file bytes read back here are what the printer
         ' receives. The fixed temp name is shared by every call.
-        Dim tempFile As String = System.Windows.Forms.Application.LocalUserAppDataPath & "\temp.png"
+        Dim tempFile As String = IO.Path.Combine(System.Windows.Forms.Application.LocalUserAppDataPath, "temp.png")
         If File.Exists(tempFile) Then File.Delete(tempFile)
         bmp1.Save(tempFile, ImageFormat.Png)
         Dim bytes As Byte() = File.ReadAllBytes(tempFile)
@@ -384,6 +385,7 @@ Public Class clsZebra
         Dim fileName As String = vFileName
         img = Image.FromFile(fileName)
         Dim bmp As New Bitmap(img)
+        If bmp.HorizontalResolution = 0 Then bmp.SetResolution(96, 96)
         Dim widthCm As Double = bmp.Width / bmp.HorizontalResolution * 2.54
         Dim heightCm As Double = bmp.Height / bmp.VerticalResolution * 2.54
         Dim scale As Double = 1

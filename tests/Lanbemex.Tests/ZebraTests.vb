@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports dllLanbemex
 
 ''' <summary>Part 005's label printing against the printer and print-service stand-ins, on ports of their own.</summary>
@@ -39,14 +40,27 @@ Public Class ZebraTests
         Return standIns.Printer.Labels()
     End Function
 
-    ''' <summary>
-    ''' Only without a picture: libgdiplus gives every new Bitmap a resolution of 0 dpi, so the image
-    ''' scaling of GetImageForZplNew overflows here.
-    ''' </summary>
+    ''' <summary>A picture of 200 x 100 pixels, black on its left half, written as PNG.</summary>
+    Private Shared Function Picture() As String
+        Dim file As String = Path.Combine(Ind40Tests.TempFolder(), "logo.png")
+        Using bmp As New Drawing.Bitmap(200, 100)
+            Using g As Drawing.Graphics = Drawing.Graphics.FromImage(bmp)
+                g.Clear(Drawing.Color.White)
+                g.FillRectangle(Drawing.Brushes.Black, 0, 0, 100, 100)
+            End Using
+            bmp.Save(file, Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Return file
+    End Function
+
     <Fact>
     Public Sub TemplateIsFilledFromJson()
         Assert.Equal("^XA" & vbCrLf & "^FO50,50^FDCodice LAM-01^FS" & vbCrLf & "^FO50,100^FDPezzi 12^FS" & vbCrLf & "^FX IMAGE" & vbCrLf & "^XZ", zebra.GetZPLLabel(template, Params))
         Assert.Equal("^XA" & vbCrLf & "^FO50,50^FDCodice LAM-01^FS" & vbCrLf & "^FX IMAGE" & vbCrLf & "^XZ", zebra.GetZPLLabel(template, "{""CODICE"":""LAM-01""}"))
+        ' 200 x 100 pixels at 96 dpi fit a 4 x 4 cm box as 4 x 2 cm: 151 x 76 pixels, 19 bytes a row.
+        Dim label As String = zebra.GetZPLLabel(template, Params, Picture(), 10, 20, 4, 4)
+        Assert.Contains("^FO50,100^FDPezzi 12^FS" & vbCrLf & "^FO10,20^GFA,1444,1444,19,FF", label)
+        Assert.DoesNotContain("^FX IMAGE", label)
     End Sub
 
     <Fact>
@@ -62,6 +76,10 @@ Public Class ZebraTests
         Assert.Contains("Rossi Srl", label107)
         Assert.Contains("8001234", label107)
         Assert.DoesNotContain("<%", label107)
+        Assert.Equal("OK", zebra.PrintLabelOld("127.0.0.1", template, Params, Picture(), 4, 4, False, PrinterPort))
+        Dim download As Match = Regex.Match(PrinterLabels(before + 4)(before + 3), "^\^XA\^MNN~DYE:LOGO,P,P,(\d+),,(89504E47[0-9A-F]+)\^XZ")
+        Assert.True(download.Success)
+        Assert.Equal(2 * CInt(download.Groups(1).Value), download.Groups(2).Length)
         Assert.NotEqual("OK", zebra.PrintLabel("127.0.0.1", template, Params, "", 0, 0, 0, 0, False, 1))
     End Sub
 
