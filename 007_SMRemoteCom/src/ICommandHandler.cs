@@ -19,9 +19,11 @@ namespace SMRemoteCom
 
         LoadingStatusType LoadingStatus { get; }
         SaveTechnologyStatusType SavingTechnologyStatus { get; }
+        PalletExchangeStatusType PalletExchangeStatus { get; }
 
         bool ReadyForLoading { get; }
         bool ReadyForStartWork { get; }
+        bool ReadyForPalletExchange { get; }
 
         /// <summary>
         /// Takes a native window handle, so it is meant to be called from a host that owns a
@@ -47,5 +49,6 @@ namespace SMRemoteCom
         void SetLock(LockStatusType lockStatus, string password);
         void StartWork();
         void CncReset();
+        void BeginPalletExchange(int palletExchangeCommand);
     }
 }

@@ -281,7 +281,8 @@ namespace SMRemoteCom
                 if (this.AnalogOutputs[i] != other.AnalogOutputs[i])
                     return false;
 
-            // ElenBoxMode is not compared, so a change only in it is not seen as a change.
+            if (this.ElenBoxMode != other.ElenBoxMode)
+                return false;
             if (this.ElenBoxInputsFlags != other.ElenBoxInputsFlags)
                 return false;
             if (this.ElenBoxOutputsFlags != other.ElenBoxOutputsFlags)
@@ -303,12 +304,13 @@ namespace SMRemoteCom
             this.DataValid = source.DataValid;
 
             // Copies into the existing arrays; the source arrays must be at least as long as those
-            // made by Initial, else CopyTo throws. ElenBoxMode is not copied.
+            // made by Initial, else CopyTo throws.
             source.DigitalInputsFlags.CopyTo(this.DigitalInputsFlags, 0);
             source.DigitalOutputsFlags.CopyTo(this.DigitalOutputsFlags, 0);
             source.AnalogInputs.CopyTo(this.AnalogInputs, 0);
             source.AnalogOutputs.CopyTo(this.AnalogOutputs, 0);
             source.Thermometers.CopyTo(this.Thermometers, 0);
+            this.ElenBoxMode = source.ElenBoxMode;
             this.ElenBoxInputsFlags = source.ElenBoxInputsFlags;
             this.ElenBoxOutputsFlags = source.ElenBoxOutputsFlags;
             this.ElenBoxTipTouch = source.ElenBoxTipTouch;

@@ -38,9 +38,12 @@ Public Class LaserMachine
             .TracksUndoneLists = New List(Of List(Of Tuple(Of Integer, Integer))) From {New List(Of Tuple(Of Integer, Integer)) From {Tuple.Create(1, 2)}}}
     End Function
 
-    ''' <summary>Listens on 127.0.0.1 at the port; what the server side does is logged to log.</summary>
-    Public Shared Function Start(port As Integer, log As TextWriter) As LaserMachine
-        Dim machine As New LaserMachine()
+    ''' <summary>
+    ''' Listens on 127.0.0.1 at the port, as a new machine or the one given; what the server side does
+    ''' is logged to log.
+    ''' </summary>
+    Public Shared Function Start(port As Integer, log As TextWriter, Optional machine As LaserMachine = Nothing) As LaserMachine
+        If machine Is Nothing Then machine = New LaserMachine()
         Dim factory As New RemoteCommandServerFactory(machine, New LogQueueManager(log))
         machine.listener = New TcpListener(IPAddress.Loopback, port)
         machine.listener.Start()

@@ -129,9 +129,10 @@ public class RemoteComTests : IDisposable
     [Fact]
     public void PalletExchangeReportsItsStatus()
     {
-        WaitFor(() => handler.ReadyForPalletExchange);
-        handler.BeginPalletExchange(1);
-        WaitFor(() => handler.PalletExchangeStatus == PalletExchangeStatusType.Done);
+        ICommandHandler com = handler;
+        WaitFor(() => com.ReadyForPalletExchange);
+        com.BeginPalletExchange(1);
+        WaitFor(() => com.PalletExchangeStatus == PalletExchangeStatusType.Done);
     }
 
     [Fact]
@@ -152,6 +153,59 @@ public class RemoteComTests : IDisposable
         Assert.Equal(5u, info.IOStatus.DigitalInputsFlags[0]);
         Assert.Equal(2.5, info.IOStatus.AnalogInputs[1]);
         info.Disconnect();
+    }
+
+    /// <summary>A machine reporting values of the test's own: no emergencies list among them.</summary>
+    private class ReportingMachine : LaserMachine, SMRemoteCom.Commands.IRemoteCommandExecutor
+    {
+        public int ElenBoxMode = 3;
+
+        public new MainStatus GetMainStatus()
+        {
+            MainStatus status = base.GetMainStatus();
+            status.xAbsolute = 4.06;
+            return status;
+        }
+
+        public new IOStatus GetIOStatus()
+        {
+            IOStatus io = base.GetIOStatus();
+            io.ElenBoxMode = ElenBoxMode;
+            io.AnalogInputs[1] = 2.01;
+            return io;
+        }
+
+        public new AlarmCodes GetRemoteAlarm()
+        {
+            AlarmCodes alarms = base.GetRemoteAlarm();
+            alarms.Emergencies = null;
+            alarms.Alarms.Add(1001);
+            return alarms;
+        }
+    }
+
+    [Fact]
+    public void ReportedValuesComeThroughAsGiven()
+    {
+        var reporting = new ReportingMachine();
+        reporting.Plan.NextSheets[0] = new SheetInfo(new System.Collections.Generic.List<string> { "P5.nc" }, "S235", "S235 sheet", 3000, 1500, 4.06, false, 1, 5);
+        LaserMachine.Start(0, TextWriter.Null, reporting);
+        var plans = new CommandHandler();
+        Assert.True(plans.Connect("127.0.0.1", reporting.Port, 2000));
+        Assert.Equal(4.06, plans.GetSheetsPlan().NextSheets[0].Thickness);
+        plans.Disconnect();
+
+        var info = new MainStatusInfo();
+        Assert.True(info.Connect("127.0.0.1", reporting.Port, 2000));
+        WaitFor(() => info.IOStatus.ElenBoxMode == 3 && info.AlarmCodes.DataValid);
+        Assert.Equal(4.06, info.XAbsolute);
+        Assert.Equal(2.01, info.IOStatus.AnalogInputs[1]);
+        Assert.Empty(info.AlarmCodes.Emergencies);
+        Assert.Equal(new uint[] { 1001 }, info.AlarmCodes.Alarms);
+        reporting.ElenBoxMode = 4;
+        WaitFor(() => info.IOStatus.ElenBoxMode == 4);
+        info.Disconnect();
+        reporting.Stop();
     }
 
     [Fact]

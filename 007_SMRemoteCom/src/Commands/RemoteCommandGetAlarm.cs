@@ -64,11 +64,10 @@ namespace SMRemoteCom.Commands
                         PacketOperations.WriteInPacket(packetOut, ref index, (int)result);
                         packetOut[index++] = (alarms.DataValid ? (byte)1 : (byte)0);
                         PacketOperations.WriteInPacket(packetOut, ref index, (int)alarms.AlarmCN);
-                        // A null list writes no count at all, so the reply is then shorter than 25
-                        // bytes and the reader loses its positions for the later fields.
+                        // A null list is sent as a count of 0, so the reader keeps its positions.
+                        PacketOperations.WriteInPacket(packetOut, ref index, alarms.Emergencies != null ? alarms.Emergencies.Count : 0);
                         if(alarms.Emergencies != null)
                         {
-                            PacketOperations.WriteInPacket(packetOut, ref index, alarms.Emergencies.Count);
                             for (int i = 0; i < alarms.Emergencies.Count; i++)
                             {
                                 // Codes are cast from uint to int, so a value above int.MaxValue
@@ -76,17 +75,17 @@ namespace SMRemoteCom.Commands
                                 PacketOperations.WriteInPacket(packetOut, ref index, (int)alarms.Emergencies[i]);
                             }
                         }
+                        PacketOperations.WriteInPacket(packetOut, ref index, alarms.Alarms != null ? alarms.Alarms.Count : 0);
                         if(alarms.Alarms != null)
                         {
-                            PacketOperations.WriteInPacket(packetOut, ref index, alarms.Alarms.Count);
                             for (int i = 0; i < alarms.Alarms.Count; i++)
                             {
                                 PacketOperations.WriteInPacket(packetOut, ref index, (int)alarms.Alarms[i]);
                             }
                         }
+                        PacketOperations.WriteInPacket(packetOut, ref index, alarms.Warnings != null ? alarms.Warnings.Count : 0);
                         if (alarms.Warnings != null)
                         {
-                            PacketOperations.WriteInPacket(packetOut, ref index, alarms.Warnings.Count);
                             for (int i = 0; i < alarms.Warnings.Count; i++)
                             {
                                 PacketOperations.WriteInPacket(packetOut, ref index, (int)alarms.Warnings[i]);

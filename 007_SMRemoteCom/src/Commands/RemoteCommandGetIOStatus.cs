@@ -70,16 +70,16 @@ namespace SMRemoteCom.Commands
                         for (int i = 0; i < ioStatus.AnalogInputs.Length; i++)
                         {
                             // Analog values are sent as thousandths in an int. 2.5 becomes 2500,
-                            // and any fraction below 0.001 is dropped.
-                            PacketOperations.WriteInPacket(packetOut, ref index, (int)(ioStatus.AnalogInputs[i]*1000));
+                            // and a value is rounded to the nearest thousandth.
+                            PacketOperations.WriteInPacket(packetOut, ref index, (int)Math.Round(ioStatus.AnalogInputs[i] * 1000));
                         }
                         for (int i = 0; i < ioStatus.AnalogOutputs.Length; i++)
                         {
-                            PacketOperations.WriteInPacket(packetOut, ref index, (int)(ioStatus.AnalogOutputs[i] * 1000));
+                            PacketOperations.WriteInPacket(packetOut, ref index, (int)Math.Round(ioStatus.AnalogOutputs[i] * 1000));
                         }
                        for (int i = 0; i < ioStatus.Thermometers.Length; i++)
                         {
-                            PacketOperations.WriteInPacket(packetOut, ref index, (int)(ioStatus.Thermometers[i] * 1000));
+                            PacketOperations.WriteInPacket(packetOut, ref index, (int)Math.Round(ioStatus.Thermometers[i] * 1000));
                         }
                         PacketOperations.WriteInPacket(packetOut, ref index, (int)(ioStatus.ElenBoxInputsFlags));
                         PacketOperations.WriteInPacket(packetOut, ref index, (int)(ioStatus.ElenBoxOutputsFlags));

@@ -60,34 +60,34 @@ namespace SMRemoteCom.Commands
                         packetOut[index++] = (mainStatus.DataValid ? (byte)1 : (byte)0);
                         // Positions and times are sent as int thousandths, so the double value
                         // must stay below about 2.1 million units or the cast overflows.
-                        PacketOperations.WriteInPacket(packetOut, ref index, (int)(mainStatus.xAbsolute * 1000));
-                        PacketOperations.WriteInPacket(packetOut, ref index, (int)(mainStatus.yAbsolute * 1000));
-                        PacketOperations.WriteInPacket(packetOut, ref index, (int)(mainStatus.zAbsolute * 1000));
+                        PacketOperations.WriteInPacket(packetOut, ref index, (int)Math.Round(mainStatus.xAbsolute * 1000));
+                        PacketOperations.WriteInPacket(packetOut, ref index, (int)Math.Round(mainStatus.yAbsolute * 1000));
+                        PacketOperations.WriteInPacket(packetOut, ref index, (int)Math.Round(mainStatus.zAbsolute * 1000));
                         PacketOperations.WriteInPacket(packetOut, ref index, (int)(mainStatus.ProgramStatus));
-                        PacketOperations.WriteInPacket(packetOut, ref index, (int)(mainStatus.ProgramTimePreview * 1000));
+                        PacketOperations.WriteInPacket(packetOut, ref index, (int)Math.Round(mainStatus.ProgramTimePreview * 1000));
                         // LaserComm, LockStatus and ExeProgramDoneCounter take one byte each, and
                         // the fixed size depends on this.
                         packetOut[index++] = mainStatus.LaserComm;
                         PacketOperations.WriteInPacket(packetOut, ref index, (int)(mainStatus.LaserStatus));
                         PacketOperations.WriteInPacket(packetOut, ref index, (mainStatus.Feed));
                         PacketOperations.WriteInPacket(packetOut, ref index, (int)mainStatus.LaserPower);
-                        PacketOperations.WriteInPacket(packetOut, ref index, (int)(mainStatus.GasPressure * 1000));
+                        PacketOperations.WriteInPacket(packetOut, ref index, (int)Math.Round(mainStatus.GasPressure * 1000));
                         PacketOperations.WriteInPacket(packetOut, ref index, (mainStatus.LifeTimer));
                         PacketOperations.WriteInPacket(packetOut, ref index, (mainStatus.WorkingTimer));
                         PacketOperations.WriteInPacket(packetOut, ref index, (mainStatus.LaserOnTimer));
-                        PacketOperations.WriteInPacket(packetOut, ref index, (int)(mainStatus.Offset * 1000));
+                        PacketOperations.WriteInPacket(packetOut, ref index, (int)Math.Round(mainStatus.Offset * 1000));
                         PacketOperations.WriteInPacket(packetOut, ref index, (int)mainStatus.MasterLinkSerialNumber);
-                        PacketOperations.WriteInPacket(packetOut, ref index, (int)(mainStatus.xRelative * 1000));
-                        PacketOperations.WriteInPacket(packetOut, ref index, (int)(mainStatus.yRelative * 1000));
-                        PacketOperations.WriteInPacket(packetOut, ref index, (int)(mainStatus.zRelative * 1000));
+                        PacketOperations.WriteInPacket(packetOut, ref index, (int)Math.Round(mainStatus.xRelative * 1000));
+                        PacketOperations.WriteInPacket(packetOut, ref index, (int)Math.Round(mainStatus.yRelative * 1000));
+                        PacketOperations.WriteInPacket(packetOut, ref index, (int)Math.Round(mainStatus.zRelative * 1000));
                         PacketOperations.WriteString(packetOut, ref index, mainStatus.SoftwareVersion);
                         // The cast to byte keeps only the low 8 bits of LockStatus.
                         packetOut[index++] = (byte)mainStatus.LockStatus;
                         PacketOperations.WriteInPacket(packetOut, ref index, mainStatus.CodeMA);
-                        PacketOperations.WriteInPacket(packetOut, ref index, (int)(mainStatus.FocusingLensT * 1000));
-                        PacketOperations.WriteInPacket(packetOut, ref index, (int)(mainStatus.ProtectiveWndT * 1000));
-                        PacketOperations.WriteInPacket(packetOut, ref index, (int)(mainStatus.CollimatingLensT * 1000));
-                        PacketOperations.WriteInPacket(packetOut, ref index, (int)(mainStatus.HousingT * 1000));
+                        PacketOperations.WriteInPacket(packetOut, ref index, (int)Math.Round(mainStatus.FocusingLensT * 1000));
+                        PacketOperations.WriteInPacket(packetOut, ref index, (int)Math.Round(mainStatus.ProtectiveWndT * 1000));
+                        PacketOperations.WriteInPacket(packetOut, ref index, (int)Math.Round(mainStatus.CollimatingLensT * 1000));
+                        PacketOperations.WriteInPacket(packetOut, ref index, (int)Math.Round(mainStatus.HousingT * 1000));
                         PacketOperations.WriteInPacket(packetOut, ref index, (mainStatus.TubePiecesCounter));
                         packetOut[index++] = mainStatus.ExeProgramDoneCounter;
                     }

@@ -323,9 +323,9 @@ namespace SMRemoteCom.Commands
                     PacketOperations.WriteString(packet, ref index, sheet.ProgramName);
                     PacketOperations.WriteString(packet, ref index, sheet.MaterialId);
                     PacketOperations.WriteString(packet, ref index, sheet.MaterialDescription);
-                    PacketOperations.WriteInPacket(packet, ref index, (int)(sheet.DimX * 1000));
-                    PacketOperations.WriteInPacket(packet, ref index, (int)(sheet.DimY * 1000));
-                    PacketOperations.WriteInPacket(packet, ref index, (int)(sheet.Thickness * 1000));
+                    PacketOperations.WriteInPacket(packet, ref index, (int)Math.Round(sheet.DimX * 1000));
+                    PacketOperations.WriteInPacket(packet, ref index, (int)Math.Round(sheet.DimY * 1000));
+                    PacketOperations.WriteInPacket(packet, ref index, (int)Math.Round(sheet.Thickness * 1000));
                     packet[index++] = (sheet.Sorting ? (byte)1 : (byte)0);
                     PacketOperations.WriteInPacket(packet, ref index, sheet.Repetitions);
                 }
@@ -348,9 +348,9 @@ namespace SMRemoteCom.Commands
                     }
                     PacketOperations.WriteString(packet, ref index, sheet.MaterialId);
                     PacketOperations.WriteString(packet, ref index, sheet.MaterialDescription);
-                    PacketOperations.WriteInPacket(packet, ref index, (int)(sheet.DimX * 1000));
-                    PacketOperations.WriteInPacket(packet, ref index, (int)(sheet.DimY * 1000));
-                    PacketOperations.WriteInPacket(packet, ref index, (int)(sheet.Thickness * 1000));
+                    PacketOperations.WriteInPacket(packet, ref index, (int)Math.Round(sheet.DimX * 1000));
+                    PacketOperations.WriteInPacket(packet, ref index, (int)Math.Round(sheet.DimY * 1000));
+                    PacketOperations.WriteInPacket(packet, ref index, (int)Math.Round(sheet.Thickness * 1000));
                     packet[index++] = (sheet.Sorting ? (byte)1 : (byte)0);
                     PacketOperations.WriteInPacket(packet, ref index, sheet.Repetitions);
                     PacketOperations.WriteInPacket(packet, ref index, sheet.SerialNumber);
@@ -361,9 +361,9 @@ namespace SMRemoteCom.Commands
                         {
                             // The angle is scaled by 1000 like the coordinates, so 90.5 becomes
                             // 90500.
-                            PacketOperations.WriteInPacket(packet, ref index, (int)(info.X * 1000));
-                            PacketOperations.WriteInPacket(packet, ref index, (int)(info.Y * 1000));
-                            PacketOperations.WriteInPacket(packet, ref index, (int)(info.Angle * 1000));
+                            PacketOperations.WriteInPacket(packet, ref index, (int)Math.Round(info.X * 1000));
+                            PacketOperations.WriteInPacket(packet, ref index, (int)Math.Round(info.Y * 1000));
+                            PacketOperations.WriteInPacket(packet, ref index, (int)Math.Round(info.Angle * 1000));
                         }
                     }
                     else
