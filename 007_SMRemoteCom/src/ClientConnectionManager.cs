@@ -93,10 +93,9 @@ namespace SMRemoteCom
             {
                 if (permanentCommands == null || permanentCommands.Count == 0)
                 {
-                    // Placeholder so every poll sends at least one command. This appends to the
-                    // existing list, so repeated connects without permanent commands accumulate
-                    // echoes, each matched to a reply.
-                    this.permanentCommands.Add(new RequestCommandEcho());
+                    // Placeholder so every poll sends at least one command, in a list of its own so
+                    // that neither a caller's earlier list nor earlier echoes are polled with it.
+                    this.permanentCommands = new List<RequestCommand>() { new RequestCommandEcho() };
                     permanentEmpty = true;
                 }
                 else

@@ -96,16 +96,16 @@ namespace SMRemoteCom
         {
             List<CommandHeader> commandHeaders = new List<CommandHeader>();
             // Byte 0 to 3 of the packet hold its total length and are not checked here.
-            uint index = 4; //skip packet total length
+            long index = 4; //skip packet total length
 
             // Stops when fewer than 4 bytes remain for a length field; a declared length beyond
-            // the packet end still produces a header.
+            // the packet end still produces a header, and the index, being long, never wraps round.
             while (packet.Length >= index + 4)
             {
                 uint commandLength = (uint)((packet[index++] & 0xFF) | ((packet[index++] << 8) & 0xFF00) | ((packet[index++] << 16) & 0xFF0000) | (((uint)packet[index++] << 24) & 0xFF000000));
 
                 // StartIndex points just past the length field, at the command data.
-                commandHeaders.Add(new CommandHeader(index, commandLength));
+                commandHeaders.Add(new CommandHeader((uint)index, commandLength));
                 index += commandLength; //skip command data
             }
 

@@ -100,10 +100,11 @@ namespace SMRemoteCom
 
         public object Clone()
         {
-            List<String> programsName = new List<String>();
-            // Throws if ProgramsName is null, which the first constructor allows.
-            foreach (String str in this.ProgramsName)
-                programsName.Add(str);
+            List<String> programsName = this.ProgramsName != null ? new List<String>() : null;
+            // A null ProgramsName, which the first constructor allows, stays null in the copy.
+            if (programsName != null)
+                foreach (String str in this.ProgramsName)
+                    programsName.Add(str);
 
             // Origins and TracksUndoneLists are not passed here; they stay null unless copied
             // below.

@@ -62,6 +62,13 @@ public class RemoteComTests : IDisposable
         Assert.Equal(MachineStatusType.StandBy, watcher.Status.MachineStatus);
         watcher.Disconnect();
         Assert.False(watcher.Connected);
+
+        var permanent = new System.Collections.Generic.List<SMRemoteCom.Commands.RequestCommand> { new SMRemoteCom.Commands.RequestCommandEcho() };
+        var manager = new ClientConnectionManager();
+        Assert.True(manager.Connect("127.0.0.1", machine.Port, 2000, permanent));
+        Assert.True(manager.Connect("127.0.0.1", machine.Port, 2000));
+        manager.Disconnect();
+        Assert.Single(permanent);
         Assert.False(new CommandHandler().Connect("127.0.0.1", 1, 500));
     }
 
@@ -208,15 +215,25 @@ public class RemoteComTests : IDisposable
         reporting.Stop();
     }
 
-    [Fact]
-    public void UnknownCommandIsAnsweredWithResult100()
+    private byte[] Exchange(params byte[] packet)
     {
         ConnectionEngine connection = ConnectionEngine.GetNewConnection("127.0.0.1", machine.Port, 2000);
-        connection.SendPacket(new byte[] { 12, 0, 0, 0, 4, 0, 0, 0, 99, 0, 0, 0 });
-        byte[] reply = connection.ReceivePacket();
+        connection.SendPacket(packet);
+        var reply = System.Threading.Tasks.Task.Run(() => connection.ReceivePacket());
+        Assert.True(reply.Wait(10000));
         connection.Close();
-        Assert.Equal(new byte[] { 16, 0, 0, 0, 8, 0, 0, 0, 99, 0, 0, 0, 100, 0, 0, 0 }, reply);
+        return reply.Result;
+    }
+
+    [Fact]
+    public void UnknownOrMalformedCommandsAreAnswered()
+    {
+        Assert.Equal(new byte[] { 16, 0, 0, 0, 8, 0, 0, 0, 99, 0, 0, 0, 100, 0, 0, 0 }, Exchange(12, 0, 0, 0, 4, 0, 0, 0, 99, 0, 0, 0));
         WaitFor(() => log.ToString().Contains("Command Received: Unknown"));
+        // A command length that wraps the index round, one with no sub-command, one with no parameter.
+        Assert.Equal(new byte[] { 16, 0, 0, 0, 8, 0, 0, 0, 99, 0, 0, 0, 100, 0, 0, 0 }, Exchange(12, 0, 0, 0, 0xFC, 0xFF, 0xFF, 0xFF, 99, 0, 0, 0));
+        Assert.Equal(new byte[] { 16, 0, 0, 0, 8, 0, 0, 0, 8, 0, 0, 0, 1, 0, 0, 0 }, Exchange(12, 0, 0, 0, 4, 0, 0, 0, 8, 0, 0, 0));
+        Assert.Equal(new byte[] { 16, 0, 0, 0, 8, 0, 0, 0, 13, 0, 0, 0, 100, 0, 0, 0 }, Exchange(13, 0, 0, 0, 5, 0, 0, 0, 13, 0, 0, 0, 1));
     }
 
     [Fact]

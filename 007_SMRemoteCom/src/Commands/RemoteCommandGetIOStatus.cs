@@ -92,8 +92,9 @@ namespace SMRemoteCom.Commands
                     }
                     catch
                     {
-                        // On failure the header is rewritten at the start of the same 160-byte
-                        // buffer, so any bytes already written after it remain.
+                        // On failure only a bare 8-byte header carrying CommandFailed is sent.
+                        result = RemoteCommandResultType.CommandFailed;
+                        packetOut = new byte[8];
                         index = 0;
                         PacketOperations.WriteInPacket(packetOut, ref index, (int)RemoteCommandType.GetIOStatus);
                         PacketOperations.WriteInPacket(packetOut, ref index, (int)RemoteCommandResultType.CommandFailed);

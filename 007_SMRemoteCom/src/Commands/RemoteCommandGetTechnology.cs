@@ -15,7 +15,7 @@ namespace SMRemoteCom.Commands {
         private readonly string filePath;
 
         public RemoteCommandGetTechnology( byte [] packet, uint startIndex, uint length, IRemoteCommandExecutor executor, LogQueueManager logManager ) : base( executor,logManager ) {
-            if (length < 4 || packet == null || packet.Length < startIndex + length) {
+            if (length < 5 || packet == null || packet.Length < startIndex + length) {
                 commandOk = false;
                 return;
             }

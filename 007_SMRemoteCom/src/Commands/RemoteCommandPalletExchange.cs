@@ -28,6 +28,10 @@ namespace SMRemoteCom.Commands {
 
             switch (subCommandType) {
                 case (byte)CommandType.Start:
+                    if (length < 9) {
+                        commandType = CommandType.Invalid;
+                        break;
+                    }
                     long i = startIndex+5;
                     int tmp;
                     PacketOperations.ReadFromPacket(packet,ref i, out tmp);
