@@ -57,7 +57,7 @@ Public Class LaserStatRow
 
         'Laser power
         If newStatus.ContainsKey("LaserPower") Then
-            Me.laserPower = CType(newStatus.Item("LaserPower"), Integer)
+            Me.laserPower = CType(newStatus.Item("LaserPower"), Double)
         Else
             If IsNothing(oldStatus) Then
                 Me.laserPower = 0.0
@@ -68,7 +68,7 @@ Public Class LaserStatRow
 
         'Gas Pressure
         If newStatus.ContainsKey("GasPressure") Then
-            Me.gasPressure = CType(newStatus.Item("GasPressure"), Integer)
+            Me.gasPressure = CType(newStatus.Item("GasPressure"), Double)
         Else
             If IsNothing(oldStatus) Then
                 Me.gasPressure = 0.0

@@ -58,56 +58,56 @@ Public Class ctrlCRM
         Dim params As New Dictionary(Of String, String)
         Dim data As New Dictionary(Of String, String)
 
-        Dim dtClienti As DataTable
-
-        Dim SQL As String
-        ' Codice is TAnag padded to 3 digits plus CAnag padded to 6, e.g. 1 and 42 give
-        ' "001000042"; GetCRM4Fatt splits codiceLanbemex in the same way. ABS(CINT()) turns the Jet
-        ' True of -1 into 1.
-        SQL = "SELECT Format(TAnag,""000"") + Format(CAnag,""000000"") AS Codice, Anagrafica.RagSoc1, Anagrafica.RagSoc2, Anagrafica.Indirizzo, Anagrafica.CAP, Anagrafica.Loca, Anagrafica.Prov, Anagrafica.Stato, Anagrafica.Tel, Anagrafica.Cellulare, Anagrafica.Fax, Anagrafica.Email, Anagrafica.PartitaIVA, Anagrafica.CodFisc, Anagrafica.EmailMaga, Anagrafica.EmailAcquisti, Anagrafica.EmailCommerciale, Anagrafica.EmailNotifiche, ABS(CINT(Anagrafica.Eliminato)) AS Disattivato, Anagrafica.FECodSDI, Anagrafica.PEC "
-        SQL &= "FROM Anagrafica "
-        SQL &= "WHERE (((Anagrafica.PartitaIVA) Is Not Null And (Anagrafica.PartitaIVA)<>"""") AND "
-        SQL &= "((Anagrafica.TAnag)=1) AND "
-        SQL &= "((Anagrafica.CRM)=0)); "
-        dtClienti = OpenQuery(DBPath, SQL, "Clienti")
-        params.Add("Clienti", GetJsonFromDataTable(dtClienti))
-
-        Dim dtDestinatari As DataTable
-        SQL = "SELECT Format(TAnag,""000"") + Format(CAnag,""000000"") AS Codice, Anagrafica.RagSoc1, Anagrafica.RagSoc2, Anagrafica.Indirizzo, Anagrafica.CAP, Anagrafica.Loca, Anagrafica.Prov, Anagrafica.Stato, Anagrafica.Tel, Anagrafica.Cellulare, Anagrafica.Fax, Anagrafica.Email, Anagrafica.PartitaIVA, Anagrafica.CodFisc, Anagrafica.EmailMaga, Anagrafica.EmailAcquisti, Anagrafica.EmailCommerciale, Anagrafica.EmailNotifiche, ABS(CINT(Anagrafica.Eliminato)) AS Disattivato "
-        SQL &= "FROM Anagrafica "
-        SQL &= "WHERE (((Anagrafica.TAnag)=19) AND "
-        SQL &= "Anagrafica.TAnagDest=1 AND "
-        SQL &= "((Anagrafica.CRM)=0)); "
-        dtDestinatari = OpenQuery(DBPath, SQL, "Destinatari")
-        params.Add("Destinatari", GetJsonFromDataTable(dtDestinatari))
-
-        Dim dtContatti As DataTable
-        SQL = "SELECT Format(TAnag,""000"") + Format(CAnag,""000000"") AS Codice, Anagrafica.RagSoc1, Anagrafica.RagSoc2, Anagrafica.Indirizzo, Anagrafica.CAP, Anagrafica.Loca, Anagrafica.Prov, Anagrafica.Stato, Anagrafica.Tel, Anagrafica.Cellulare, Anagrafica.Fax, Anagrafica.Email, Anagrafica.PartitaIVA, Anagrafica.CodFisc, Anagrafica.EmailMaga, Anagrafica.EmailAcquisti, Anagrafica.EmailCommerciale, Anagrafica.EmailNotifiche, ABS(CINT(Anagrafica.Eliminato)) AS Disattivato "
-        SQL &= "FROM Anagrafica "
-        SQL &= "WHERE Anagrafica.TAnag=18 AND "
-        ' A contact is sent only if at least one of its email fields is non-empty.
-        SQL &= "(Anagrafica.Email<>'' OR Anagrafica.EmailMaga<>'' OR Anagrafica.EmailAcquisti<>'' OR Anagrafica.EmailCommerciale<>'' OR Anagrafica.EmailNotifiche<>'') AND "
-        SQL &= "Anagrafica.TAnagDest=1 AND "
-        SQL &= "Anagrafica.CRM=0; "
-        ' The table name is never serialized; the JSON key comes from params, so these rows go out
-        ' as "Contatti".
-        dtContatti = OpenQuery(DBPath, SQL, "Destinatari")
-        params.Add("Contatti", GetJsonFromDataTable(dtContatti))
-        data.Add("username", "utente_crm")
-        data.Add("password", "PASSWORD_PLACEHOLDER")
-        ' The params values are already JSON text, so "data" carries JSON nested inside strings
-        ' and the envelope is serialized once more.
-        Dim sData As String = Newtonsoft.Json.JsonConvert.SerializeObject(params)
-
-        data.Add("data", sData)
-
-        Dim postdata As String = Newtonsoft.Json.JsonConvert.SerializeObject(data)
-        ' The body is the Base64 text of the UTF-8 JSON, e.g. 100 JSON bytes become 136 bytes, and
-        ' ContentLength must match this final array.
-        Dim byteArray As Byte() = System.Text.Encoding.UTF8.GetBytes(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(postdata)))
-        ' HttpWebRequest requires ContentLength to be set before GetRequestStream.
-        req.ContentLength = byteArray.Length
         Try
+            Dim dtClienti As DataTable
+
+            Dim SQL As String
+            ' Codice is TAnag padded to 3 digits plus CAnag padded to 6, e.g. 1 and 42 give
+            ' "001000042"; GetCRM4Fatt splits codiceLanbemex in the same way. ABS(CINT()) turns the Jet
+            ' True of -1 into 1.
+            SQL = "SELECT Format(TAnag,""000"") + Format(CAnag,""000000"") AS Codice, Anagrafica.RagSoc1, Anagrafica.RagSoc2, Anagrafica.Indirizzo, Anagrafica.CAP, Anagrafica.Loca, Anagrafica.Prov, Anagrafica.Stato, Anagrafica.Tel, Anagrafica.Cellulare, Anagrafica.Fax, Anagrafica.Email, Anagrafica.PartitaIVA, Anagrafica.CodFisc, Anagrafica.EmailMaga, Anagrafica.EmailAcquisti, Anagrafica.EmailCommerciale, Anagrafica.EmailNotifiche, ABS(CINT(Anagrafica.Eliminato)) AS Disattivato, Anagrafica.FECodSDI, Anagrafica.PEC "
+            SQL &= "FROM Anagrafica "
+            SQL &= "WHERE (((Anagrafica.PartitaIVA) Is Not Null And (Anagrafica.PartitaIVA)<>"""") AND "
+            SQL &= "((Anagrafica.TAnag)=1) AND "
+            SQL &= "((Anagrafica.CRM)=0)); "
+            dtClienti = OpenQuery(DBPath, SQL, "Clienti")
+            params.Add("Clienti", GetJsonFromDataTable(dtClienti))
+
+            Dim dtDestinatari As DataTable
+            SQL = "SELECT Format(TAnag,""000"") + Format(CAnag,""000000"") AS Codice, Anagrafica.RagSoc1, Anagrafica.RagSoc2, Anagrafica.Indirizzo, Anagrafica.CAP, Anagrafica.Loca, Anagrafica.Prov, Anagrafica.Stato, Anagrafica.Tel, Anagrafica.Cellulare, Anagrafica.Fax, Anagrafica.Email, Anagrafica.PartitaIVA, Anagrafica.CodFisc, Anagrafica.EmailMaga, Anagrafica.EmailAcquisti, Anagrafica.EmailCommerciale, Anagrafica.EmailNotifiche, ABS(CINT(Anagrafica.Eliminato)) AS Disattivato "
+            SQL &= "FROM Anagrafica "
+            SQL &= "WHERE (((Anagrafica.TAnag)=19) AND "
+            SQL &= "Anagrafica.TAnagDest=1 AND "
+            SQL &= "((Anagrafica.CRM)=0)); "
+            dtDestinatari = OpenQuery(DBPath, SQL, "Destinatari")
+            params.Add("Destinatari", GetJsonFromDataTable(dtDestinatari))
+
+            Dim dtContatti As DataTable
+            SQL = "SELECT Format(TAnag,""000"") + Format(CAnag,""000000"") AS Codice, Anagrafica.RagSoc1, Anagrafica.RagSoc2, Anagrafica.Indirizzo, Anagrafica.CAP, Anagrafica.Loca, Anagrafica.Prov, Anagrafica.Stato, Anagrafica.Tel, Anagrafica.Cellulare, Anagrafica.Fax, Anagrafica.Email, Anagrafica.PartitaIVA, Anagrafica.CodFisc, Anagrafica.EmailMaga, Anagrafica.EmailAcquisti, Anagrafica.EmailCommerciale, Anagrafica.EmailNotifiche, ABS(CINT(Anagrafica.Eliminato)) AS Disattivato "
+            SQL &= "FROM Anagrafica "
+            SQL &= "WHERE Anagrafica.TAnag=18 AND "
+            ' A contact is sent only if at least one of its email fields is non-empty.
+            SQL &= "(Anagrafica.Email<>'' OR Anagrafica.EmailMaga<>'' OR Anagrafica.EmailAcquisti<>'' OR Anagrafica.EmailCommerciale<>'' OR Anagrafica.EmailNotifiche<>'') AND "
+            SQL &= "Anagrafica.TAnagDest=1 AND "
+            SQL &= "Anagrafica.CRM=0; "
+            ' The table name is never serialized; the JSON key comes from params, so these rows go out
+            ' as "Contatti".
+            dtContatti = OpenQuery(DBPath, SQL, "Destinatari")
+            params.Add("Contatti", GetJsonFromDataTable(dtContatti))
+            data.Add("username", "utente_crm")
+            data.Add("password", "PASSWORD_PLACEHOLDER")
+            ' The params values are already JSON text, so "data" carries JSON nested inside strings
+            ' and the envelope is serialized once more.
+            Dim sData As String = Newtonsoft.Json.JsonConvert.SerializeObject(params)
+
+            data.Add("data", sData)
+
+            Dim postdata As String = Newtonsoft.Json.JsonConvert.SerializeObject(data)
+            ' The body is the Base64 text of the UTF-8 JSON, e.g. 100 JSON bytes become 136 bytes, and
+            ' ContentLength must match this final array.
+            Dim byteArray As Byte() = System.Text.Encoding.UTF8.GetBytes(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(postdata)))
+            ' HttpWebRequest requires ContentLength to be set before GetRequestStream.
+            req.ContentLength = byteArray.Length
             Dim oStream As System.IO.Stream = req.GetRequestStream()
             oStream.Write(byteArray, 0, byteArray.Length)
             oStream.Close()
@@ -299,8 +299,11 @@ Public Class ctrlCRM
         Dim dataAdapter As System.Data.OleDb.OleDbDataAdapter = New System.Data.OleDb.OleDbDataAdapter(SQL, ConnString)
         Dim dt As New DataTable
         dt.TableName = TableName
-        dataAdapter.Fill(dt)
-        dbCon.Close()
+        Try
+            dataAdapter.Fill(dt)
+        Finally
+            dbCon.Close()
+        End Try
 
         Return dt
     End Function

@@ -31,9 +31,11 @@ Public Class ctrlInd40
         Dim gidaclient As New ServiceReference1.SvcInd40Client(binding, endpointAddress)
 
 
-        ' Replies can carry whole job files as Base64. The default limit of 65,536 bytes would
-        ' reject them, so this raises it to about 1.9 GB, still below Integer.MaxValue.
+        ' Replies can carry whole job files as Base64. The default limits of 65,536 bytes a
+        ' message and 8,192 characters a string would reject them, so both are raised to about
+        ' 1.9 GB, still below Integer.MaxValue.
         binding.MaxReceivedMessageSize = 2048220000
+        binding.ReaderQuotas.MaxStringContentLength = 2048220000
 
         If System.Diagnostics.Debugger.IsAttached Then
             binding.ReceiveTimeout = TimeSpan.FromMinutes(10)
@@ -193,10 +195,8 @@ Public Class ctrlInd40
 
                     End Try
                     'job status
-                    Dim destPathjob = vOutputPath + "\" + vFileName.Replace(".nc", ".job")
-                    ' Replace is case-sensitive and vFileName must end in lower-case ".nc". With
-                    ' "A.NC" nothing is replaced, and the status text would go to the same path as
-                    ' the job file.
+                    ' "A.NC" gives "A.job", beside the job file.
+                    Dim destPathjob = vOutputPath + "\" + IO.Path.ChangeExtension(vFileName, ".job")
                     Dim jobstatus As String = dict("jobstatus")
                     Try
                         System.IO.File.WriteAllText(destPathjob, jobstatus)
@@ -537,13 +537,14 @@ Public Class ctrlInd40
     End Function
 
     ''' <summary>
-    ''' Takes the first address for the host with no family filter, so it can be IPv6. GetLocalIP
-    ''' keeps only IPv4.
+    ''' Takes the first IPv4 address for the host, as GetLocalIP does, or its first address when it
+    ''' has none.
     ''' </summary>
     Private Function retrieve_ip() As String
 
         Dim strHostName As String = System.Net.Dns.GetHostName()
-        Dim strIPAddress As String = System.Net.Dns.GetHostEntry(strHostName).AddressList(0).ToString()
+        Dim addresses As System.Net.IPAddress() = System.Net.Dns.GetHostEntry(strHostName).AddressList
+        Dim strIPAddress As String = If(addresses.FirstOrDefault(Function(a) a.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork), addresses(0)).ToString()
 
         Return strIPAddress
 
@@ -657,7 +658,7 @@ Public Class ctrlInd40
 
     ''' <summary>
     ''' Returns "success#&lt;idjob&gt;", "askifoverwrite#&lt;message&gt;" or
-    ''' "error#&lt;message&gt;". With no vSourceIP, the first host address is sent.
+    ''' "error#&lt;message&gt;". With no vSourceIP, the first IPv4 host address is sent.
     ''' </summary>
     Function SendFileJob(vSourcePath As String, vIDMachineDest As Short, vUserName As String, vIDCommessa As Integer, Overwrite As Boolean, Optional vSourceIP As String = "") As String
         Dim gidaclient As ServiceReference1.SvcInd40Client = GetServiceReference()
@@ -1028,7 +1029,7 @@ Public Class ctrlInd40
         Dim ApplicationDataPath As String = System.Windows.Forms.Application.LocalUserAppDataPath
         'scrivo il file
         Dim pathDest = vPathDest + "\" + vIDCommessa.ToString
-        Dim ldoFullFileName = pathDest + "\" + ncFileName.Replace(".nc", ".ldo")
+        Dim ldoFullFileName = pathDest + "\" + ncFileName.ToLower.Replace(".nc", ".ldo")
         Dim ncCopyFullFileName = vPathDest + "\" + vIDCommessa.ToString + "\" + ncFileName
         If Not IO.Directory.Exists(pathDest) Then
             IO.Directory.CreateDirectory(pathDest)
@@ -1119,7 +1120,7 @@ Public Class ctrlInd40
             Dim init_searched As Boolean = False
             Dim end_searched As Boolean = False
             Dim dtTimeInit, dtTimeEnd As DateTime
-            dtTimeInit = DateTime.MinValue
+            dtTimeInit = iniTime
             dtTimeEnd = DateTime.MinValue
             Dim dictTime As Dictionary(Of String, Object) = Nothing
             ' Each line must be one JSON object. A blank line parses to Nothing and throws outside
@@ -1143,7 +1144,7 @@ Public Class ctrlInd40
                 End If
             Next
             ' The real .ldo text is used only when both times were found. If no line has
-            ' "MachineStatus", the start stays at DateTime.MinValue.
+            ' "MachineStatus", the start stays the caller's iniTime.
             If init_searched And end_searched Then
                 ' The time parameters are ByVal, so the new times reach only CloseJob and the
                 ' returned JSON, not the caller's variables.
@@ -1165,7 +1166,7 @@ Public Class ctrlInd40
         Dim ApplicationDataPath As String = System.Windows.Forms.Application.LocalUserAppDataPath
         'scrivo il file
 
-        Dim ldoFullFileName = ApplicationDataPath + "\" + ncFileName.Replace(".nc", ".ldo")
+        Dim ldoFullFileName = ApplicationDataPath + "\" + ncFileName.ToLower.Replace(".nc", ".ldo")
         Dim ncCopyFullFileName = ApplicationDataPath + "\" + ncFileName
 
         ' The working copies are overwritten or deleted at the start of the next call, so

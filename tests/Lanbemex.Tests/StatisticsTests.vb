@@ -15,10 +15,10 @@ Public Class StatisticsTests
         Me.fixture = fixture
     End Sub
 
-    ''' <summary>A run of 190 s: 150 s running (100 s at 2000 W, 50 s at 2600 W), 30 s jog, 10 s ready.</summary>
+    ''' <summary>A run of 190 s: 150 s running (100 s at 2000 W, 50 s at 2600,3 W), 30 s jog, 10 s ready.</summary>
     Private Const Ldo As String =
-        "{""MachineType"":""Penta"",""MachineName"":""L60"",""CurrentProgram"":""p60.nc"",""DateTime"":""10/05/2024 08:00:00"",""MachineStatus"":70,""ProgramStatus"":2,""LaserStatus"":2,""LaserPower"":2000,""GasPressure"":10}" & vbLf &
-        "{""DateTime"":""10/05/2024 08:01:40"",""LaserPower"":2600}" & vbLf &
+        "{""MachineType"":""Penta"",""MachineName"":""L60"",""CurrentProgram"":""p60.nc"",""DateTime"":""10/05/2024 08:00:00"",""MachineStatus"":70,""ProgramStatus"":2,""LaserStatus"":2,""LaserPower"":2000,""GasPressure"":10.4}" & vbLf &
+        "{""DateTime"":""10/05/2024 08:01:40"",""LaserPower"":2600.3}" & vbLf &
         "{""DateTime"":""10/05/2024 08:02:30"",""MachineStatus"":50}" & vbLf &
         "{""DateTime"":""10/05/2024 08:03:00"",""MachineStatus"":100,""LaserPower"":0}" & vbLf &
         "{""DateTime"":""10/05/2024 08:03:10""}"
@@ -48,7 +48,8 @@ Public Class StatisticsTests
         Dim groups As JArray = CType(stat("DettStat"), JArray)
         Assert.Equal({70, 50, 100}, groups.Select(Function(g) g("MachineStatus").Value(Of Integer)))
         Assert.Equal(150, groups(0)("Seconds").Value(Of Integer))
-        Assert.Equal(2200.0, groups(0)("LaserPower").Value(Of Double))
+        Assert.Equal(2200.1, groups(0)("LaserPower").Value(Of Double))
+        Assert.Equal(10.4, groups(0)("GasPressure").Value(Of Double))
     End Sub
 
     Private Shared Sub AssertReport(report As String)
@@ -73,6 +74,9 @@ Public Class StatisticsTests
         AssertReport(File.ReadAllText(Path.Combine(folder, "p60.txt")))
         Assert.Equal("G01 X60", File.ReadAllText(Path.Combine(folder, "p60.nc")))
         Assert.Contains("""idjob"":" & idJob, File.ReadAllText(Path.Combine(folder, "p60.job")))
+        ' An upper-case extension: the job status still goes beside the job file, not over it.
+        ind40.GetFileData(60, CShort(idJob), "p60.NC", folder)
+        Assert.Equal("G01 X60", File.ReadAllText(Path.Combine(folder, "p60.NC")))
 
         rows = ind40.GetFileData(60, 1, "none.nc", folder)
         Assert.Equal(False, rows.Fields("OK").Value)
@@ -100,6 +104,13 @@ Public Class StatisticsTests
         Assert.Equal(3, job("Status").Value(Of Integer))
         Assert.Equal(Ldo, FromBase64(result("data")))
         Assert.Equal(1, ind40.GetFileJobsClosed(63).RecordCount)
+
+        ' An upper-case extension, and a log with no machine status, which keeps the caller's start.
+        File.WriteAllText(Path.Combine(folder, "P61.NC"), "G01 X61")
+        File.WriteAllText(Path.Combine(folder, "p61.ldo"), "{""DateTime"":""10/05/2024 08:00:00""}")
+        times = ind40.GetAndWriteResult(8, idJob, 63, dest, folder, "Penta", "L63", Path.Combine(folder, "P61.NC"), #5/10/2024 9:00:00 AM#, #5/10/2024 9:05:00 AM#)
+        Assert.Contains("""DataIni"":""2024-05-10T09:00:00", times)
+        Assert.True(File.Exists(Path.Combine(dest, "8", "result.dat")))
     End Sub
 
     <Fact>
@@ -114,6 +125,12 @@ Public Class StatisticsTests
         Dim result = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(File.ReadAllText(Path.Combine(folder, "8", "result.dat")))
         Assert.Equal(ldoText, FromBase64(result("data")))
         Assert.Contains("Penta", FromBase64(result("text")))
+
+        ' An upper-case extension: the log is written beside the program's copy, not over it.
+        File.WriteAllText(Path.Combine(folder, "UP.NC"), "G01")
+        ind40.GetResultSimul(9, 1, 64, folder, "Penta", "L64", Path.Combine(folder, "UP.NC"), ini, ini.AddMinutes(5))
+        Assert.Equal("G01", File.ReadAllText(Path.Combine(folder, "9", "UP.NC")))
+        Assert.True(File.Exists(Path.Combine(folder, "9", "result.dat")))
     End Sub
 
     <Fact>
