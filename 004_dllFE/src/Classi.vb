@@ -151,9 +151,9 @@ Public Class DatiAnagraficiTerzoIntermediario
                 temp = Replace(temp, " ", "")
             End While
 
-            ' Only 12 to 16 characters are accepted once spaces are gone. For example, "AB 123 456
-            ' 789 01" becomes 13 characters and is kept, while an 11-character value is rejected.
-            If temp.Length > 11 And temp.Length <= 16 Then
+            ' Only 11 to 16 characters are accepted once spaces are gone, a company's 11 or a
+            ' person's 16. For example, "AB 123 456 789 01" becomes 13 characters and is kept.
+            If temp.Length >= 11 And temp.Length <= 16 Then
                 vCodiceFiscale = temp
             Else
                 ' A rejected value is stored as an empty string, not Nothing, so the serializer

@@ -291,14 +291,17 @@ Public Class dllFE
             tmp = (From p In DatiGenerali.DatiFattureCollegate
                    Where p.IdDocumento = NumeroFatt
                    ).First
-            ' Riga is compared as a number. "3" is added, while "0" or a negative value adds no
+            ' Riga is compared as a number. "3" is added, while "", "0" or a negative value adds no
             ' line reference.
-            If Riga > 0 Then tmp.RiferimentoNumeroLinea.Add(Riga)
+            If Val(Riga) > 0 Then
+                If IsNothing(tmp.RiferimentoNumeroLinea) Then tmp.RiferimentoNumeroLinea = New List(Of String)
+                tmp.RiferimentoNumeroLinea.Add(Riga)
+            End If
         Catch ex As Exception
             Dim nuovo = New DatiFattureCollegate()
             nuovo.IdDocumento = NumeroFatt
             nuovo.Data = DataFatt
-            If Riga > 0 Then
+            If Val(Riga) > 0 Then
                 nuovo.RiferimentoNumeroLinea = New List(Of String)
                 nuovo.RiferimentoNumeroLinea.Add(Riga)
             End If
@@ -316,12 +319,15 @@ Public Class dllFE
             tmp = (From p In DatiGenerali.DatiDDT
                    Where p.NumeroDDT = NumeroDDT
                    ).First
-            If Riga > 0 Then tmp.RiferimentoNumeroLinea.Add(Riga)
+            If Val(Riga) > 0 Then
+                If IsNothing(tmp.RiferimentoNumeroLinea) Then tmp.RiferimentoNumeroLinea = New List(Of String)
+                tmp.RiferimentoNumeroLinea.Add(Riga)
+            End If
         Catch ex As Exception
             Dim nuovo = New DatiDDT()
             nuovo.NumeroDDT = NumeroDDT
             nuovo.DataDDT = DataDDT
-            If Riga > 0 Then
+            If Val(Riga) > 0 Then
                 nuovo.RiferimentoNumeroLinea = New List(Of String)
                 nuovo.RiferimentoNumeroLinea.Add(Riga)
             End If
@@ -348,12 +354,12 @@ Public Class dllFE
         If IO.File.Exists(vFileName) Then
             If IsNothing(body.Allegati) Then body.Allegati = New List(Of Allegati)
             Dim tmp = New Allegati
-            ' FormatoAttachment gets the lowercased extension with its leading dot. For example,
-            ' "C:\Doc\Offer.PDF" gives ".pdf".
-            tmp.FormatoAttachment = IO.Path.GetExtension(vFileName).ToLower
+            ' FormatoAttachment gets the lowercased extension without its leading dot, the form
+            ' GetAttachment matches. For example, "C:\Doc\Offer.PDF" gives "pdf".
+            tmp.FormatoAttachment = IO.Path.GetExtension(vFileName).ToLower.TrimStart("."c)
             tmp.NomeAttachment = vNomeAttachment
             Dim bRetry As Boolean = True
-            Dim bytes As Byte() = IO.File.ReadAllBytes(vFileName)
+            Dim bytes As Byte() = Nothing
             ' Keeps reading until one read succeeds, sleeping 100 ms after each failure, for
             ' example while another process still holds the file. There is no attempt limit.
             While bRetry
@@ -421,8 +427,11 @@ Public Class dllFE
             IO.File.Delete(FilePath)
             Dim s As System.IO.FileStream = IO.File.Create(FilePath)
             ' A UTF8Encoding built with no arguments writes no byte order mark.
-            vSerializer.Serialize(New IO.StreamWriter(s, New UTF8Encoding()), nodoPrincipale, xmlNameSpace)
-            s.Close()
+            Try
+                vSerializer.Serialize(New IO.StreamWriter(s, New UTF8Encoding()), nodoPrincipale, xmlNameSpace)
+            Finally
+                s.Close()
+            End Try
             ' The schemaLocation attribute is added by reloading and resaving the file, so this
             ' call must come after the stream is closed.
             SchemaLocation(FilePath)
@@ -477,8 +486,11 @@ Public Class dllFE
             attrOverrides.Add(GetType(FatturaElettronica), "FatturaElettronicaBody", myAttrsProl)
             Dim XmlS As New XmlSerializer(GetType(FatturaElettronica), attrOverrides)
             Dim sReader = New IO.StreamReader(nomeFile)
-            tmp = XmlS.Deserialize(sReader)
-            sReader.Close()
+            Try
+                tmp = XmlS.Deserialize(sReader)
+            Finally
+                sReader.Close()
+            End Try
 
         Catch ex As Exception
             If System.Diagnostics.Debugger.IsAttached Then MsgBox(ex.Message)
@@ -768,12 +780,10 @@ Public Class dllFE
                 ' The date is cut by position from the yyyy-MM-dd form, so "2024-03-15" gives
                 ' 2024, 3 and 15.
                 Dim data1 = New Date(CInt(curr.DataScadenzaPagamento.Substring(0, 4)), CInt(curr.DataScadenzaPagamento.Substring(5, 2)), CInt(curr.DataScadenzaPagamento.Substring(8, 2)))
-                ' The date is formatted day-first and parsed back by CDate, which reads the text
-                ' with the current culture.
-                .Fields("DataScadenzaPagamento").Value = CDate(Format(data1, "dd/MM/yyyy"))
-                ' The point becomes a comma before CDbl parses with the current culture. For
-                ' example, "1234.50" gives 1234.5 where the comma is the decimal separator.
-                .Fields("ImportoPagamento").Value = CDbl(Replace(curr.ImportoPagamento, ".", ","))
+                .Fields("DataScadenzaPagamento").Value = data1
+                ' Val reads the point as the decimal separator whatever the culture, so "1234.50"
+                ' gives 1234.5.
+                .Fields("ImportoPagamento").Value = Val(curr.ImportoPagamento)
                 .Update()
             End With
         Next
@@ -801,10 +811,10 @@ Public Class dllFE
                 .AddNew()
                 i += 1
                 .Fields("ID").Value = i
-                ' Same comma conversion and current-culture parsing as in GetScadenze.
-                .Fields("AliquotaIVA").Value = CDbl(Replace(curr.AliquotaIVA, ".", ","))
-                .Fields("Importo").Value = CDbl(Replace(curr.ImponibileImporto, ".", ","))
-                .Fields("Imposta").Value = CDbl(Replace(curr.Imposta, ".", ","))
+                ' Same culture-free parsing as in GetScadenze.
+                .Fields("AliquotaIVA").Value = Val(curr.AliquotaIVA)
+                .Fields("Importo").Value = Val(curr.ImponibileImporto)
+                .Fields("Imposta").Value = Val(curr.Imposta)
                 .Fields("EsigibilitaIVA").Value = curr.EsigibilitaIVA
                 .Update()
             End With
@@ -857,9 +867,12 @@ Public Class dllFE
             If IO.File.Exists(fn) Then IO.File.Delete(fn)
             Dim fOut As New IO.FileStream(fn, IO.FileMode.Create, IO.FileAccess.Write)
             ' An envelope with no embedded content leaves SignedContent Nothing. The exception
-            ' that follows is caught and "" is returned.
-            cms.SignedContent.Write(fOut)
-            fOut.Close()
+            ' that follows is caught, after the output is closed, and "" is returned.
+            Try
+                cms.SignedContent.Write(fOut)
+            Finally
+                fOut.Close()
+            End Try
             fOut = Nothing
             Return fn
         Catch ex As Exception
@@ -889,7 +902,7 @@ Public Class dllFE
                     Dim st = curr.DataDDT
                     ' Same positional yyyy-MM-dd parsing as in GetScadenze.
                     Dim data1 = New Date(CInt(curr.DataDDT.Substring(0, 4)), CInt(curr.DataDDT.Substring(5, 2)), CInt(curr.DataDDT.Substring(8, 2)))
-                    .Fields("DataDDT").Value = CDate(Format(data1, "dd/MM/yyyy"))
+                    .Fields("DataDDT").Value = data1
                     .Update()
                 End With
             End If

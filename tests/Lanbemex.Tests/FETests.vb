@@ -56,7 +56,7 @@ Public Class FETests
         Dim text As String = File.ReadAllText(xml)
         Assert.Contains("<p:FatturaElettronica", text)
         Assert.Contains("versione=""FPR12""", text)
-        Assert.Contains("<FormatoAttachment>.pdf</FormatoAttachment>", text)
+        Assert.Contains("<FormatoAttachment>pdf</FormatoAttachment>", text)
         Assert.Matches("<DatiOrdineAcquisto>\s*<RiferimentoNumeroLinea>1</RiferimentoNumeroLinea>\s*<RiferimentoNumeroLinea>2</RiferimentoNumeroLinea>\s*<IdDocumento>ORD-7<", text)
 
         Dim loaded As FatturaElettronica = fe.LoadFE(xml)
@@ -92,6 +92,40 @@ Public Class FETests
         Assert.Equal(1, ddtLines.RecordCount)
         ddtLines.MoveFirst()
         Assert.Equal("Piegatura", ddtLines.Fields("Descr").Value)
+    End Sub
+
+    <Fact>
+    Public Sub RecordsetsReadTheSameOnAPointDecimalHost()
+        Dim loaded As FatturaElettronica = fe.LoadFE(WrittenInvoice())
+        Dim italian As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            Dim instalments As ADODB.Recordset = fe.GetScadenze(loaded.FatturaElettronicaBody.DatiPagamento(0))
+            Assert.Equal(91.5, instalments.Fields("ImportoPagamento").Value)
+            Assert.Equal(#6/30/2024#, instalments.Fields("DataScadenzaPagamento").Value)
+            Dim vat As ADODB.Recordset = fe.GetRiepilogoIVA(loaded.FatturaElettronicaBody.DatiBeniServizi)
+            Assert.Equal({22.0, 150.0, 33.0}, {vat.Fields("AliquotaIVA").Value, vat.Fields("Importo").Value, vat.Fields("Imposta").Value})
+            Dim ddt As ADODB.Recordset = fe.GetListaDDT(loaded, 9)
+            ddt.MoveFirst()
+            Assert.Equal(#5/3/2024#, ddt.Fields("DataDDT").Value)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = italian
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LinkedDocumentsMergeByNumberAndCodesKeepTheirLength()
+        Dim generali As New DatiGenerali()
+        fe.AddDatiFattureCollegate(generali, "F-1", "2024-01-10", "0")
+        fe.AddDatiFattureCollegate(generali, "F-1", "2024-01-10", "3")
+        fe.AddDatiFattureCollegate(generali, "F-2", "2024-01-11", "")
+        Assert.Equal({"F-1", "F-2"}, generali.DatiFattureCollegate.Select(Function(f) f.IdDocumento))
+        Assert.Equal({"3"}, generali.DatiFattureCollegate(0).RiferimentoNumeroLinea)
+        fe.AddDatiDDT(generali, "DDT-2", "2024-01-12", "0")
+        fe.AddDatiDDT(generali, "DDT-2", "2024-01-12", "4")
+        Assert.Equal({"4"}, generali.DatiDDT.Single().RiferimentoNumeroLinea)
+        ' A company's tax code has 11 characters.
+        Assert.Equal("01234567890", New DatiAnagraficiTerzoIntermediario With {.CodiceFiscale = "01234567890"}.CodiceFiscale)
     End Sub
 
     <Fact>
