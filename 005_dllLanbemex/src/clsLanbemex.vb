@@ -1427,8 +1427,9 @@ Public Class clsLanbemex
 
         vError = ""
 
+        Dim myConnection As MySql.Data.MySqlClient.MySqlConnection = Nothing
         Try
-            Dim myConnection As New MySql.Data.MySqlClient.MySqlConnection(connString)
+            myConnection = New MySql.Data.MySqlClient.MySqlConnection(connString)
 
             With myConnection
                 .ConnectionString = connString
@@ -1452,12 +1453,13 @@ Public Class clsLanbemex
             myConnection = Nothing
 
         Catch ex As Exception
-            ' Outside a debugger a failure is silent: the caller gets an empty DataTable and an
-            ' empty vError.
+            ' A failure gives an empty DataTable and its message in vError, shown as well under a
+            ' debugger; the connection is closed.
+            vError = ex.Message & " - " & ex.TargetSite.ToString
             If Diagnostics.Debugger.IsAttached Then
-                vError = ex.Message & " - " & ex.TargetSite.ToString
                 MsgBox(vError)
             End If
+            If Not IsNothing(myConnection) Then myConnection.Close()
         End Try
 
 
@@ -1471,8 +1473,9 @@ Public Class clsLanbemex
         ' only the last query's message.
         vError = ""
 
+        Dim myConnection As OleDb.OleDbConnection = Nothing
         Try
-            Dim myConnection As New OleDb.OleDbConnection(connString)
+            myConnection = New OleDb.OleDbConnection(connString)
 
             With myConnection
                 .ConnectionString = connString
@@ -1496,12 +1499,13 @@ Public Class clsLanbemex
             myConnection = Nothing
 
         Catch ex As Exception
-            ' As in the MySQL reader, outside a debugger a failure returns an empty DataTable with
-            ' vError left empty.
+            ' As in the MySQL reader, a failure returns an empty DataTable with its message in
+            ' vError, and the connection is closed.
+            vError = ex.Message & " - " & ex.TargetSite.ToString
             If Diagnostics.Debugger.IsAttached Then
-                vError = ex.Message & " - " & ex.TargetSite.ToString
                 MsgBox(vError)
             End If
+            If Not IsNothing(myConnection) Then myConnection.Close()
         End Try
 
         Return vRes
@@ -1546,8 +1550,6 @@ Public Class clsLanbemex
 
                         End If
 
-                        .Fields(field.Key).Value = field.Value
-
                     Next
 
                     .Update()
@@ -1587,7 +1589,7 @@ Public Class clsLanbemex
             Dim encoderParameters As New EncoderParameters(1)
             encoderParameters.Param(0) = encoderParameter
 
-            vImage.Save(ImageFileName, ImageFormat.Jpeg)
+            vImage.Save(ImageFileName, imageCodec, encoderParameters)
             vRes = "OK"
         Else
             vRes = "No image to paste!"

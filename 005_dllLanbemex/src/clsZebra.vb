@@ -192,13 +192,20 @@ Public Class clsZebra
                     ris = ris & vbCrLf & s
                 End If
             ElseIf s.Contains("<%") And s.Contains("%>") Then
-                Dim posiv1 As Integer = s.IndexOf("<%")
-                Dim posiv2 As Integer = s.IndexOf("%>")
-                Dim nomevar = s.Substring(posiv1 + 2, posiv2 - posiv1 - 2)
-                Dim stini = s.Substring(0, posiv1)
-                Dim stfin = s.Substring(posiv2 + 2, s.Length - (posiv2 + 2))
-                If valoriVar.ContainsKey(nomevar) Then
-                    ris = ris & vbCrLf & stini & valoriVar.Item(nomevar).ToString & stfin
+                ' Every placeholder of the line is filled, left to right; a line naming a value
+                ' that is not given is dropped.
+                Dim riga As String = ""
+                Dim stfin As String = s
+                While Not IsNothing(riga) AndAlso stfin.Contains("<%") AndAlso stfin.Contains("%>")
+                    Dim posiv1 As Integer = stfin.IndexOf("<%")
+                    Dim posiv2 As Integer = stfin.IndexOf("%>")
+                    Dim nomevar = stfin.Substring(posiv1 + 2, posiv2 - posiv1 - 2)
+                    Dim stini = stfin.Substring(0, posiv1)
+                    stfin = stfin.Substring(posiv2 + 2, stfin.Length - (posiv2 + 2))
+                    riga = If(valoriVar.ContainsKey(nomevar), riga & stini & valoriVar.Item(nomevar).ToString, Nothing)
+                End While
+                If Not IsNothing(riga) Then
+                    ris = ris & vbCrLf & riga & stfin
                 End If
 
             Else
@@ -323,6 +330,9 @@ Public Class clsZebra
         ' print at a different size.
         Dim widthCm As Double = bmp.Width / bmp.HorizontalResolution * 2.54
         Dim heightCm As Double = bmp.Height / bmp.VerticalResolution * 2.54
+        ' A box side left at 0 takes the picture's own.
+        If maxWidthCm = 0 Then maxWidthCm = widthCm
+        If maxHeightCm = 0 Then maxHeightCm = heightCm
         Dim scale As Double = 1
         Dim ratioW As Double = widthCm / maxWidthCm
         Dim ratioH As Double = heightCm / maxHeightCm
@@ -388,6 +398,9 @@ Public Class clsZebra
         If bmp.HorizontalResolution = 0 Then bmp.SetResolution(96, 96)
         Dim widthCm As Double = bmp.Width / bmp.HorizontalResolution * 2.54
         Dim heightCm As Double = bmp.Height / bmp.VerticalResolution * 2.54
+        ' A box side left at 0 takes the picture's own.
+        If maxWidthCm = 0 Then maxWidthCm = widthCm
+        If maxHeightCm = 0 Then maxHeightCm = heightCm
         Dim scale As Double = 1
         Dim ratioW As Double = widthCm / maxWidthCm
         Dim ratioH As Double = heightCm / maxHeightCm
@@ -583,7 +596,14 @@ Module Module1
 
             ms.Position = 0
             Using zipStream As New System.IO.Compression.GZipStream(ms, System.IO.Compression.CompressionMode.Decompress)
-                zipStream.Read(buffer, 0, buffer.Length)
+                ' A read may give only part of the text, so reading goes on until the buffer is full
+                ' or the stream ends.
+                Dim offset As Integer = 0
+                Dim count As Integer
+                Do
+                    count = zipStream.Read(buffer, offset, buffer.Length - offset)
+                    offset += count
+                Loop While count > 0 AndAlso offset < buffer.Length
             End Using
 
             Return System.Text.Encoding.Unicode.GetString(buffer, 0, buffer.Length)

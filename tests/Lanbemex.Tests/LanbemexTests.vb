@@ -132,6 +132,13 @@ Public Class LanbemexTests
     End Sub
 
     <Fact>
+    Public Sub MissingAccessDatabaseGivesItsError()
+        Dim vError As String = Nothing
+        Assert.Equal(0, lan.OpenQuery_AccessDtReader("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=nessuno.mdb;", "SELECT * FROM Anagrafica", "a", vError).Rows.Count)
+        Assert.NotEqual("", vError)
+    End Sub
+
+    <Fact>
     Public Sub JsonRowsAreAddedToAnOpenRecordset()
         Dim rs As New ADODB.Recordset()
         rs.Fields.Append("Codice", ADODB.DataTypeEnum.adVarChar, 10)

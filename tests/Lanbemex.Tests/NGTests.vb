@@ -85,6 +85,8 @@ Public Class NGTests
                 Assert.Equal(1, lan.OpenQuery_MySQLDtReader(ConnStr, "SELECT * FROM MaterialeMrp WHERE nserie IS NULL", "m", vError).Rows.Count)
                 Assert.Null(lan.GetTableFromNG(NGTables.Clienti, ConnStr, SQL:="SELECT nominativo FROM ClientiMrp", vError:=vError))
                 Assert.StartsWith("ATTENZIONE", vError)
+                Assert.Equal(0, lan.OpenQuery_MySQLDtReader(ConnStr, "SELECT * FROM Nessuna", "m", vError).Rows.Count)
+                Assert.Contains("Nessuna", vError)
             End Sub)
     End Sub
 
@@ -92,7 +94,9 @@ Public Class NGTests
     Public Sub NothingListeningGivesAnEmptyTable()
         OnOwnThread(
             Sub()
-                Assert.Equal(0, lan.GetTableFromNG(NGTables.Clienti, "server=127.0.0.1;port=1;user=mrp;password=mrp;database=ng;SslMode=Disabled;").Rows.Count)
+                Dim vError As String = Nothing
+                Assert.Equal(0, lan.GetTableFromNG(NGTables.Clienti, "server=127.0.0.1;port=1;user=mrp;password=mrp;database=ng;SslMode=Disabled;", vError:=vError).Rows.Count)
+                Assert.NotEqual("", vError)
             End Sub)
     End Sub
 

@@ -61,6 +61,11 @@ Public Class ZebraTests
         Dim label As String = zebra.GetZPLLabel(template, Params, Picture(), 10, 20, 4, 4)
         Assert.Contains("^FO50,100^FDPezzi 12^FS" & vbCrLf & "^FO10,20^GFA,1444,1444,19,FF", label)
         Assert.DoesNotContain("^FX IMAGE", label)
+        ' No box given: the picture keeps its own size, 200 x 100 pixels, 25 bytes a row.
+        Assert.Contains("^FO10,20^GFA,2500,2500,25,", zebra.GetZPLLabel(template, Params, Picture(), 10, 20))
+        ' Two values on one line.
+        File.WriteAllText(template, "^XA" & vbCrLf & "^FO50,50^FD<%CODICE%> x <%QTA%>^FS" & vbCrLf & "^XZ")
+        Assert.Equal("^XA" & vbCrLf & "^FO50,50^FDLAM-01 x 12^FS" & vbCrLf & "^XZ", zebra.GetZPLLabel(template, Params))
     End Sub
 
     <Fact>
