@@ -64,7 +64,7 @@ Public Class clsHypCut
             binding.SendTimeout = New System.TimeSpan(0, 0, 30)
             Dim cli As New dllHypCut.HCS_Service.DataServiceClient(binding, address)
 
-            Dim vFileReturn As String = vRemotePath + " \" + vFileName
+            Dim vFileReturn As String = vRemotePath + "\" + vFileName
             vRetService = cli.SendDataToLaser(vText, vFileReturn, IPService)
 
             If vRetService.StartsWith("Error") Then
@@ -128,6 +128,7 @@ Public Class clsHypCut
             binding.SendTimeout = New System.TimeSpan(0, 1, 0)
             Dim cli As New dllHypCut.HCS_Service.DataServiceClient(binding, address)
             vRet = cli.GetRestPath(IDMachine)
+            cli.Close()
         Catch ex As Exception
             vRet = ex.Message
         End Try
@@ -308,7 +309,7 @@ Public Class clsHypCut
             .Fields.Append("IDDett", DataTypeEnum.adBigInt)
             .Fields.Append("JobName", DataTypeEnum.adVarChar, 255)
             .Fields.Append("JobID", DataTypeEnum.adInteger)
-            .Fields.Append("DateAndTime", DataTypeEnum.adDBTime)
+            .Fields.Append("DateAndTime", DataTypeEnum.adDate)
             .Fields.Append("Type", DataTypeEnum.adVarChar, 32)
             .Fields.Append("Key", DataTypeEnum.adVarChar, 32)
             .Fields.Append("Value", DataTypeEnum.adVarChar, 1024)

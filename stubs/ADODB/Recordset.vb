@@ -157,6 +157,8 @@ Public Class Field
             Return owner.CurrentRow(column)
         End Get
         Set(value As Object)
+            ' A time field keeps only the time of day, on ADO's day zero (30 December 1899).
+            If Type = DataTypeEnum.adDBTime AndAlso value IsNot Nothing AndAlso Not IsDBNull(value) Then value = Date.FromOADate(0) + Convert.ToDateTime(value).TimeOfDay
             owner.CurrentRow(column) = If(value, DBNull.Value)
         End Set
     End Property

@@ -34,7 +34,7 @@ Public Class HypCutTests
         Dim vError As String = Nothing
         Assert.True(New clsHypCut().SendNestingFile(Base64("G01 X10 Y20"), "part.nc", "jobs", "127.0.0.1", "", vError))
         Assert.Equal("", vError)
-        Assert.Contains(hc.Service.LaserFiles("127.0.0.1"), Function(f) f.Key.EndsWith("part.nc") AndAlso f.Value = "G01 X10 Y20")
+        Assert.Contains(hc.Service.LaserFiles("127.0.0.1"), Function(f) f.Key = "jobs\part.nc" AndAlso f.Value = "G01 X10 Y20")
     End Sub
 
     <Fact>
