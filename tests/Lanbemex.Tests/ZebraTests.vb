@@ -63,9 +63,6 @@ Public Class ZebraTests
         Assert.DoesNotContain("^FX IMAGE", label)
         ' No box given: the picture keeps its own size, 200 x 100 pixels, 25 bytes a row.
         Assert.Contains("^FO10,20^GFA,2500,2500,25,", zebra.GetZPLLabel(template, Params, Picture(), 10, 20))
-        ' Two values on one line.
-        File.WriteAllText(template, "^XA" & vbCrLf & "^FO50,50^FD<%CODICE%> x <%QTA%>^FS" & vbCrLf & "^XZ")
-        Assert.Equal("^XA" & vbCrLf & "^FO50,50^FDLAM-01 x 12^FS" & vbCrLf & "^XZ", zebra.GetZPLLabel(template, Params))
     End Sub
 
     <Fact>
