@@ -537,14 +537,13 @@ Public Class ctrlInd40
     End Function
 
     ''' <summary>
-    ''' Takes the first IPv4 address for the host, as GetLocalIP does, or its first address when it
-    ''' has none.
+    ''' Takes GetLocalIP's first IPv4 address for the host, or its first address when it has none.
     ''' </summary>
     Private Function retrieve_ip() As String
 
         Dim strHostName As String = System.Net.Dns.GetHostName()
-        Dim addresses As System.Net.IPAddress() = System.Net.Dns.GetHostEntry(strHostName).AddressList
-        Dim strIPAddress As String = If(addresses.FirstOrDefault(Function(a) a.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork), addresses(0)).ToString()
+        Dim strIPAddress As String = GetLocalIP()
+        If strIPAddress = "IP non trovato" Then strIPAddress = System.Net.Dns.GetHostEntry(strHostName).AddressList(0).ToString()
 
         Return strIPAddress
 
