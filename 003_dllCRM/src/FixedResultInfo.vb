@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Public Class FixedResultInfo
     Public Property FileName As String
     Public Property Start As Date

@@ -261,8 +261,8 @@ Public Module ResultSimulator
             Next
 
             ' Preparo durata e offset per ogni job simulato
-            Dim cycleDurByIndex(totalJobs - 1) As Double
             Dim cycleOffsetByIndex(totalJobs - 1) As Double
+            Dim cycleDurByIndex(totalJobs - 1) As Double
 
             If simulatedIndices.Count > 0 AndAlso freeIntervals.Count > 0 Then
 
@@ -315,8 +315,8 @@ Public Module ResultSimulator
                         If totalDur <= 10 Then
                             ' Caso semplice: split 50/50
                             Dim cc = totalDur / 2
-                            cycleDurByIndex(idx) = Math.Max(1, cc)
-                            cycleOffsetByIndex(idx) = Math.Max(1, totalDur - cycleDurByIndex(idx))
+                            cycleOffsetByIndex(idx) = Math.Max(1, cc)
+                            cycleDurByIndex(idx) = Math.Max(1, totalDur - cycleOffsetByIndex(idx))
                         Else
                             ' Valore casuale tra 5 e 30 minuti (entro la durata disponibile)
                             Dim minOff As Double = 5
@@ -329,10 +329,10 @@ Public Module ResultSimulator
                             Dim rnd01 = rnd.NextDouble()
                             Dim offMinutes = minOff + rnd01 * (maxOff - minOff)
 
-                            cycleDurByIndex(idx) = offMinutes
+                            cycleOffsetByIndex(idx) = offMinutes
                             ' With the floor of 5, lead-in plus run can exceed the share. Later
                             ' programs may then not fit, which the fallbacks below handle.
-                            cycleOffsetByIndex(idx) = Math.Max(5, totalDur - offMinutes)
+                            cycleDurByIndex(idx) = Math.Max(5, totalDur - offMinutes)
                         End If
                     Next
                 End If
@@ -342,16 +342,16 @@ Public Module ResultSimulator
 
             For Each idx In simulatedIndices
 
-                ' cycleDurByIndex is the gap from the interval cursor to the program start.
-                ' cycleOffsetByIndex is the length from start to end.
-                Dim totalDur = cycleDurByIndex(idx) + cycleOffsetByIndex(idx)
+                ' cycleOffsetByIndex is the gap from the interval cursor to the program start.
+                ' cycleDurByIndex is the length from start to end.
+                Dim totalDur = cycleOffsetByIndex(idx) + cycleDurByIndex(idx)
 
                 ' This only happens when no free time was distributed, because the arrays are
                 ' still zero. Such a program asks for 5 minutes of lead-in and 5 of run.
                 If totalDur <= 0 Then
                     totalDur = 10
-                    cycleDurByIndex(idx) = 5
                     cycleOffsetByIndex(idx) = 5
+                    cycleDurByIndex(idx) = 5
                 End If
 
                 Dim assigned As Boolean = False
@@ -364,8 +364,8 @@ Public Module ResultSimulator
                     If cursor >= freeEnd Then Continue For
 
                     If cursor.AddMinutes(totalDur) <= freeEnd Then
-                        Dim s = cursor.AddMinutes(cycleDurByIndex(idx))
-                        Dim e = s.AddMinutes(cycleOffsetByIndex(idx))
+                        Dim s = cursor.AddMinutes(cycleOffsetByIndex(idx))
+                        Dim e = s.AddMinutes(cycleDurByIndex(idx))
 
                         fixedStartByFile(idx) = s
                         fixedEndByFile(idx) = e
@@ -384,7 +384,7 @@ Public Module ResultSimulator
 
                     Dim s As DateTime
 
-                    Dim forcedDur = cycleOffsetByIndex(idx)
+                    Dim forcedDur = cycleDurByIndex(idx)
 
                     Dim forcedAssigned As Boolean = False
 
@@ -399,7 +399,7 @@ Public Module ResultSimulator
                         If cursor.AddMinutes(forcedDur) <= freeEnd Then
                             s = cursor
 
-                            Dim e = s.AddMinutes(cycleOffsetByIndex(idx))
+                            Dim e = s.AddMinutes(cycleDurByIndex(idx))
 
                             fixedStartByFile(idx) = s
                             fixedEndByFile(idx) = e

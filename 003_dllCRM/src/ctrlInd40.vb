@@ -181,7 +181,6 @@ Public Class ctrlInd40
             ' copy instead of the existing file.
             Dim dictStat = GetLaserStat(vOutputPath + "\" + vFileName)
             If Not IsNothing(dictStat) Then
-                Dim filename As String = dictStat("filename")
                 Dim vJobData = gidaclient.GetFileJobsData(vIDMachine, vFileName)
                 Dim dr_result As Dictionary(Of String, Object) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(vJobData)
                 If dr_result("success") Then
@@ -310,8 +309,6 @@ Public Class ctrlInd40
                 Dim data As List(Of Dictionary(Of String, Object)) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Dictionary(Of String, Object)))(dr_result("data"))
                 For Each st In data
                     Dim filename As String = st("filename")
-                    Dim vSendedDate As DateTime
-                    Dim vEndDate As DateTime
                     ' Lower-cases the name, then turns ".nc" into ".txt". For example, "Part.NC"
                     ' gives "part.txt".
                     Dim filestat As String = filename.ToLower.Replace(".nc", ".txt")
@@ -550,8 +547,6 @@ Public Class ctrlInd40
     End Function
 
     Function GetFileInFolder(vPath As String, Optional vExt As String = "*.*") As ADODB.Recordset
-        Dim gidaclient As ServiceReference1.SvcInd40Client = GetServiceReference()
-        Dim result As String = ""
         ' Lists only the top folder, and a missing folder throws to the caller.
         Dim records As List(Of String) = System.IO.Directory.GetFiles(vPath, vExt).ToList
         Dim rcsR As ADODB.Recordset = New ADODB.Recordset
@@ -725,16 +720,6 @@ Public Class ctrlInd40
         Return rcsR
     End Function
     Function LinkMachineRemToLANBEMEX(IDStation As Short, ID As Short, IDGIDA As Short) As Boolean
-        Dim rcsR As ADODB.Recordset = New ADODB.Recordset
-        With rcsR
-            .Fields.Append("IDStation", ADODB.DataTypeEnum.adBigInt)
-            .Fields.Append("ID", ADODB.DataTypeEnum.adInteger)
-            .Fields.Append("IDMachine", ADODB.DataTypeEnum.adInteger)
-            .Fields.Append("DMachine", ADODB.DataTypeEnum.adVarChar, 255)
-            .Fields.Append("IDLanbemex", ADODB.DataTypeEnum.adInteger)
-            .Open()
-        End With
-
         Dim lanbemexClient As ServiceReference1.SvcInd40Client = GetServiceReference()
         Return lanbemexClient.LinkMachinesREM(IDStation, ID, IDGIDA)
     End Function
@@ -810,7 +795,6 @@ Public Class ctrlInd40
 
     Function GetFileJobUnlinked(vIDMachine As Short) As ADODB.Recordset
         Dim gidaclient As ServiceReference1.SvcInd40Client = GetServiceReference()
-        Dim result As String = ""
 
         Dim rcsR As ADODB.Recordset = New ADODB.Recordset
         With rcsR
@@ -859,7 +843,6 @@ Public Class ctrlInd40
 
     Function GetFileJobUnCommissioned(vIDMachine As Short) As ADODB.Recordset
         Dim gidaclient As ServiceReference1.SvcInd40Client = GetServiceReference()
-        Dim result As String = ""
 
         Dim rcsR As ADODB.Recordset = New ADODB.Recordset
         With rcsR

@@ -146,9 +146,9 @@ Module modStatistics
                             ' For example, 100 s at 2000 merged with 50 s at 2600 gives (200000 +
                             ' 130000) / 150 = 2200.
                             Dim newlsrpwr As Double = ((dtRowUpd("LaserPower") * dtRowUpd("seconds")) + (oldStatRow.laserPower * oldStatRow.seconds)) / newsecs
-                            Dim newgaspwr As Double = ((dtRowUpd("GasPressure") * dtRowUpd("seconds")) + (oldStatRow.gasPressure * oldStatRow.seconds)) / newsecs
+                            Dim newgaspress As Double = ((dtRowUpd("GasPressure") * dtRowUpd("seconds")) + (oldStatRow.gasPressure * oldStatRow.seconds)) / newsecs
                             dtRowUpd("laserPower") = newlsrpwr
-                            dtRowUpd("GasPressure") = newgaspwr
+                            dtRowUpd("GasPressure") = newgaspress
                             dtRowUpd("Seconds") = newsecs
                         End If
 
@@ -455,9 +455,9 @@ Module modStatistics
                             Dim dtRowUpd As DataRow = dtRows(0)
                             Dim newsecs As Long = dtRowUpd("seconds") + oldStatRow.seconds
                             Dim newlsrpwr As Double = ((dtRowUpd("LaserPower") * dtRowUpd("seconds")) + (oldStatRow.laserPower * oldStatRow.seconds)) / newsecs
-                            Dim newgaspwr As Double = ((dtRowUpd("GasPressure") * dtRowUpd("seconds")) + (oldStatRow.gasPressure * oldStatRow.seconds)) / newsecs
+                            Dim newgaspress As Double = ((dtRowUpd("GasPressure") * dtRowUpd("seconds")) + (oldStatRow.gasPressure * oldStatRow.seconds)) / newsecs
                             dtRowUpd("laserPower") = newlsrpwr
-                            dtRowUpd("GasPressure") = newgaspwr
+                            dtRowUpd("GasPressure") = newgaspress
                             dtRowUpd("Seconds") = newsecs
                         End If
 
