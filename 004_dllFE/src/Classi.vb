@@ -423,7 +423,7 @@ Partial Public Class TerzoIntermediarioOSoggettoEmittente
             .DatiAnagraficiTerzoIntermediario.IdFiscaleIVA.IdPaese = "abcde"
             .DatiAnagraficiTerzoIntermediario.IdFiscaleIVA.IdCodice = id
             ' This passes through the CodiceFiscale setter and ends up as an empty string, because
-            ' a length of 0 fails the 12 to 16 range.
+            ' a length of 0 fails the 11 to 16 range.
             .DatiAnagraficiTerzoIntermediario.CodiceFiscale = ""
             .DatiAnagraficiTerzoIntermediario.Anagrafica = New Anagrafica
             ' This passes through the Anagrafica setter, so denom is trimmed and cut to 80

@@ -505,17 +505,17 @@ Public Class dllFE
     ''' requires.
     ''' </summary>
     Private Sub SchemaLocation(path As String)
-        Dim path1 As String
+        Dim vSchemaLocation As String
         Dim doc = New XmlDocument()
         ' Preserving whitespace keeps the serialized layout unchanged when the document is saved
         ' back.
         doc.PreserveWhitespace = True
         doc.Load(path)
-        path1 = "http://ivaservizi.agenziaentrate.gov.it/docs/xsd/fatture/v1.2 http://www.fatturapa.gov.it/export/fatturazione/sdi/fatturapa/v1.2/Schema_del_file_xml_FatturaPA_versione_1.2.xsd"
+        vSchemaLocation = "http://ivaservizi.agenziaentrate.gov.it/docs/xsd/fatture/v1.2 http://www.fatturapa.gov.it/export/fatturazione/sdi/fatturapa/v1.2/Schema_del_file_xml_FatturaPA_versione_1.2.xsd"
         Dim attr As XmlAttribute
 
         attr = doc.CreateAttribute("xsi", "schemaLocation", "http://www.w3.org/2001/XMLSchema-instance")
-        attr.Value = path1
+        attr.Value = vSchemaLocation
         doc.DocumentElement.SetAttributeNode(attr)
         doc.Save(path)
     End Sub
@@ -534,14 +534,14 @@ Public Class dllFE
             .Open()
         End With
     End Function
-    Private Sub AddData(rs As ADODB.Recordset, id As Integer, code As String, description As String, s5 As String, s6 As String)
+    Private Sub AddData(rs As ADODB.Recordset, id As Integer, code As String, description As String, versioneFine As String, versioneInizio As String)
         With rs
             .AddNew()
             .Fields("ID").Value = id
             .Fields("Codice").Value = code
             .Fields("Descrizione").Value = description
-            .Fields("VersioneFine").Value = s5
-            .Fields("VersioneInizio").Value = s6
+            .Fields("VersioneFine").Value = versioneFine
+            .Fields("VersioneInizio").Value = versioneInizio
             .Update()
         End With
     End Sub
@@ -830,7 +830,7 @@ Public Class dllFE
         ' This FileStream constructor asks for read/write access, so the file must be writable. A
         ' failure here reaches the caller because it comes before the Try.
         Dim fIn As New System.IO.FileStream(fileName, IO.FileMode.Open)
-        Dim Coretto As Boolean = True
+        Dim Corretto As Boolean = True
         Try
             Dim cms = New CmsSignedData(fIn)
             Dim certStore = cms.GetCertificates("Collection")
@@ -852,11 +852,11 @@ Public Class dllFE
                     Next
                 End If
                 If Not verificato Then
-                    Coretto = False
+                    Corretto = False
                     Exit For
                 End If
             Next
-            If Not Coretto Then Return ""
+            If Not Corretto Then Return ""
             ' The output keeps only the file name, lowercased and with ".p7m" removed. For
             ' example, "C:\In\IT01_A.xml.p7m" becomes "it01_a.xml" under LocalUserAppDataPath.
             ' Same-named inputs from different folders therefore overwrite one another.
@@ -876,7 +876,7 @@ Public Class dllFE
             fOut = Nothing
             Return fn
         Catch ex As Exception
-            Coretto = False
+            Corretto = False
             Return ""
         Finally
             fIn.Close()
@@ -899,7 +899,6 @@ Public Class dllFE
                     .AddNew()
                     .Fields("ID").Value = ID
                     .Fields("NumeroDDT").Value = StrNormalize(curr.NumeroDDT)
-                    Dim st = curr.DataDDT
                     ' Same positional yyyy-MM-dd parsing as in GetScadenze.
                     Dim data1 = New Date(CInt(curr.DataDDT.Substring(0, 4)), CInt(curr.DataDDT.Substring(5, 2)), CInt(curr.DataDDT.Substring(8, 2)))
                     .Fields("DataDDT").Value = data1
@@ -1143,11 +1142,11 @@ Public Class dllFE
     ''' wins. Allegati must not be Nothing.
     ''' </summary>
     Public Sub GetAttachment(XMLData As FatturaElettronica, vFileName As String)
-        For Each All In XMLData.FatturaElettronicaBody.Allegati
-            If Not IsNothing(All) Then
-                Select Case All.FormatoAttachment.ToLower
+        For Each allegato In XMLData.FatturaElettronicaBody.Allegati
+            If Not IsNothing(allegato) Then
+                Select Case allegato.FormatoAttachment.ToLower
                     Case "pdf"
-                        Dim bytes() As Byte = Convert.FromBase64String(All.Attachment)
+                        Dim bytes() As Byte = Convert.FromBase64String(allegato.Attachment)
                         If IO.File.Exists(vFileName) Then IO.File.Delete(vFileName)
                         IO.File.WriteAllBytes(vFileName, bytes)
                 End Select
@@ -1166,6 +1165,5 @@ Public Class dllFE
     End Function
 
     Private Sub dllFE_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Dim i As Integer = 0
     End Sub
 End Class
