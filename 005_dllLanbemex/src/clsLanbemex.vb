@@ -144,7 +144,6 @@ Public Class clsLanbemex
             client.Url = url
 
             Dim base64ZplCode As String = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(zplCode))
-            Dim stream As New MemoryStream(System.Text.Encoding.UTF8.GetBytes(base64ZplCode))
 
             client.PrintData(System.Text.Encoding.UTF8.GetBytes(base64ZplCode))
             vRes = "OK"
@@ -493,12 +492,8 @@ Public Class clsLanbemex
         Dim vOverWrite As Boolean = False
 
         Try
-            Dim vFileContent As String
             Dim vFileText As String
-            Dim fileData As Dictionary(Of String, Object)
 
-            vFileContent = IO.File.ReadAllText(vFileOrig)
-            fileData = FileJson2Dictionary(vFileOrig)
             With GetJsonFileData(vFileOrig)
                 If vFileDestName <> "" Then
                     vFileText = vPathDest & "\" & vFileDestName
@@ -646,7 +641,7 @@ Public Class clsLanbemex
         Dim vRes As String
 
         ' Conversione in stringa di bit tramite la codifica indicata
-        vRes = Encoding.UTF8.GetString(Convert.FromBase64String(DirectCast(text64, String)))
+        vRes = Encoding.UTF8.GetString(Convert.FromBase64String(text64))
 
         Return vRes
     End Function
@@ -728,7 +723,6 @@ Public Class clsLanbemex
     End Function
 
     Public Function GetTableFromLanbemex(myPIVA As String, tblType As LanbemexTables, Optional connStr As String = "", Optional tableName As String = "", Optional SQL As String = "", Optional Anno As Integer = 0, Optional Mese As Integer = 0, Optional ByRef vError As String = "") As DataTable
-        Dim myRcs As New ADODB.Recordset
         Dim vRes As DataTable
         Dim vTmp As DataTable
         Dim vTmp2 As DataTable
@@ -916,7 +910,6 @@ Public Class clsLanbemex
     End Function
 
     Public Function GetTableFromNG(tblType As NGTables, Optional connStr As String = "", Optional tableName As String = "", Optional SQL As String = "", Optional Anno As Integer = 0, Optional Mese As Integer = 0, Optional ByRef vError As String = "") As DataTable
-        Dim myRcs As New ADODB.Recordset
         Dim vRes As DataTable
         Dim sSQLTest As String = ""
 
@@ -1754,9 +1747,9 @@ Public Class clsLanbemex
         ' differ from the local one. It goes through a string in the current culture and is read
         ' back in that same culture. When the request fails the string is empty, which Year cannot
         ' convert, so the call raises.
-        Dim vTest As String = GetCurrentTime.ToString
+        Dim vInternetTime As String = GetCurrentTime.ToString
 
-        Dim dtData As Date = DateSerial(Year(vTest), Month(vTest), Microsoft.VisualBasic.Day(vTest))
+        Dim dtData As Date = DateSerial(Year(vInternetTime), Month(vInternetTime), Microsoft.VisualBasic.Day(vInternetTime))
 
         Return dtData
 
@@ -1764,9 +1757,9 @@ Public Class clsLanbemex
 
     Public Function GetInternetTime() As Date
         ' As with the date, this time is UTC and has a precision of one second.
-        Dim vTest As String = GetCurrentTime.ToString
+        Dim vInternetTime As String = GetCurrentTime.ToString
 
-        Dim dtTime As Date = TimeSerial(Hour(vTest), Minute(vTest), Second(vTest))
+        Dim dtTime As Date = TimeSerial(Hour(vInternetTime), Minute(vInternetTime), Second(vInternetTime))
         Return dtTime
 
     End Function
@@ -1775,7 +1768,7 @@ Public Class clsLanbemex
         Try
             ' Any failure, including no network or a missing Date header, ends in Nothing.
             Dim result As DateTimeOffset? = GetTimeFromSite(My.MySettings.Default.InternetTimeSite)
-            If [result].HasValue Then Return [result]
+            If result.HasValue Then Return result
 
         Catch
         End Try
@@ -1784,8 +1777,8 @@ Public Class clsLanbemex
     End Function
 
     Private Shared Function GetTimeFromSite(site As String) As DateTimeOffset?
-        Dim result As WebRequest = WebRequest.Create(site)
-        Dim response As WebResponse = result.GetResponse()
+        Dim request As WebRequest = WebRequest.Create(site)
+        Dim response As WebResponse = request.GetResponse()
         Dim dateString As String = response.Headers("date")
         response.Close()
         ' The header is parsed in the invariant culture with its fixed English day and month

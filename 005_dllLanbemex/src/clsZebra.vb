@@ -42,8 +42,6 @@ Public Class clsZebra
         Dim ZPLLabel As String = File.ReadAllText(LabelFileName)
         ZPLLabel = AdjustLabel(ZPLLabel, JsonParams, ImageFileName)
 
-        Dim zpl = ZPLImage & vbCrLf & ZPLLabel
-
         Try
             Dim VarSocket As New System.Net.Sockets.TcpClient
             ' The timeout applies to writes only; Connect is not limited by it.
@@ -61,7 +59,6 @@ Public Class clsZebra
             ' Callers get "OK" on success or the exception message as text; no exception escapes.
             ris = "OK"
         Catch ex As Exception
-            ex = ex
             ris = ex.Message
         End Try
 
@@ -106,8 +103,6 @@ Public Class clsZebra
             ZPLLabel = ZPLLabel.Replace(Chr(94) & "FX IMAGE", ZPLImage)
         End If
 
-        Dim zpl = ZPLLabel
-
         Try
             Dim VarSocket As New System.Net.Sockets.TcpClient
             VarSocket.SendTimeout = 10000
@@ -119,7 +114,6 @@ Public Class clsZebra
             VarSocket.Close()
             ris = "OK"
         Catch ex As Exception
-            ex = ex
             ris = ex.Message
         End Try
 
@@ -144,8 +138,6 @@ Public Class clsZebra
         Dim ZPLLabel As String = GetLabelCode10_7()
         ZPLLabel = AdjustLabel(ZPLLabel, JsonParams, ImageFileName)
 
-        Dim zpl = ZPLImage & vbCrLf & ZPLLabel
-
         Try
             Dim VarSocket As New System.Net.Sockets.TcpClient
             VarSocket.Connect(ipAddress, port)
@@ -157,7 +149,6 @@ Public Class clsZebra
             NetStrm.Close()
             VarSocket.Close()
         Catch ex As Exception
-            ex = ex
         End Try
 
     End Sub
@@ -175,16 +166,16 @@ Public Class clsZebra
 
 
         Dim ris As String = ""
-        Dim napos As String = Chr(13) + Chr(10)
+        Dim fineRiga As String = Chr(13) + Chr(10)
         ' A template that contains any CRLF is split on CRLF, otherwise on LF. The result is
         ' always rejoined with CRLF.
         If ZPLLabel.Contains(vbCrLf) Then
-            napos = vbCrLf
+            fineRiga = vbCrLf
         Else
-            napos = vbLf
+            fineRiga = vbLf
         End If
-        Dim ff = Strings.Split(ZPLLabel, napos)
-        For Each s As String In ff
+        Dim righe = Strings.Split(ZPLLabel, fineRiga)
+        For Each s As String In righe
             ' Logo recall lines are dropped when no image file is given, so the printer is not
             ' asked for a stored logo that this call did not send.
             If s.Contains("IME:LOGO.PNG") Then
@@ -224,7 +215,7 @@ Public Class clsZebra
     Private Function GetLabelCode10_7()
 
         Dim nrPar As Integer = 0
-        Dim minuscolo As String = ""
+        Dim nomePar As String = ""
 
         Dim ZPLLabel As String = Chr(94) & "XA "
 
@@ -251,16 +242,16 @@ Public Class clsZebra
         ' Seven rows from y 303 to 483 in steps of 30 give placeholders PD01 to PD07.
         For passo = 303 To 483 Step 30
             nrPar = nrPar + 1
-            minuscolo = "PD" & nrPar.ToString("00")
-            ZPLLabel = ZPLLabel & vbCrLf & Chr(94) & "FO450," & passo.ToString & Chr(94) & "FD<%" & minuscolo & "%>" & Chr(94) & "FS "
+            nomePar = "PD" & nrPar.ToString("00")
+            ZPLLabel = ZPLLabel & vbCrLf & Chr(94) & "FO450," & passo.ToString & Chr(94) & "FD<%" & nomePar & "%>" & Chr(94) & "FS "
         Next
         ZPLLabel = ZPLLabel & vbCrLf & Chr(94) & "CF0,25 "
         ' nrPar is not reset, so these seven rows are named PV08 to PV14 and do not repeat the PD
         ' numbers.
         For passo = 300 To 480 Step 30
             nrPar = nrPar + 1
-            minuscolo = "PV" & nrPar.ToString("00")
-            ZPLLabel = ZPLLabel & vbCrLf & Chr(94) & "FO570," & passo.ToString & Chr(94) & "FD<%" & minuscolo & "%>" & Chr(94) & "FS "
+            nomePar = "PV" & nrPar.ToString("00")
+            ZPLLabel = ZPLLabel & vbCrLf & Chr(94) & "FO570," & passo.ToString & Chr(94) & "FD<%" & nomePar & "%>" & Chr(94) & "FS "
         Next
         ZPLLabel = ZPLLabel & vbCrLf & Chr(94) & "FX ******* Lines *******"
         ZPLLabel = ZPLLabel & vbCrLf & Chr(94) & "FO50,505" & Chr(94) & "GB700,3,3" & Chr(94) & "FS "
@@ -542,7 +533,7 @@ Public Class clsZebra
 End Class
 
 
-Module Module1
+Module modStrings
     Public Function MkStr(ByVal vTxt As String) As String
         Dim stRit As String = ""
         Try
@@ -570,7 +561,6 @@ Module Module1
         End Using
 
         ms.Position = 0
-        Dim outStream As New MemoryStream()
 
         Dim compressed(ms.Length - 1) As Byte
         ms.Read(compressed, 0, compressed.Length)
