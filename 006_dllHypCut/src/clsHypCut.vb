@@ -33,9 +33,8 @@ Public Class clsHypCut
     Public Function ReadNRP2File(vFileName As String) As String
 
         Dim UTF8 As New System.Text.UTF8Encoding()
-        Dim Test As String = File.ReadAllText(vFileName, UTF8)
 
-        Return Test
+        Return File.ReadAllText(vFileName, UTF8)
     End Function
 
     ''' <summary>
@@ -56,9 +55,9 @@ Public Class clsHypCut
             End If
             Dim address As New EndpointAddress(vIP)
             Dim binding As New BasicHttpBinding()
-            ' 2147483647 is Int32.MaxValue. It lifts BasicHttpBinding's 65536-byte default so that
-            ' large nesting files and replies fit.
-            binding.MaxReceivedMessageSize = 2147483647
+            ' Integer.MaxValue lifts BasicHttpBinding's 65536-byte default so that large nesting
+            ' files and replies fit.
+            binding.MaxReceivedMessageSize = Integer.MaxValue
             ' Sends use 30-second timeouts, while the other calls below allow one minute.
             binding.ReceiveTimeout = New System.TimeSpan(0, 0, 30)
             binding.SendTimeout = New System.TimeSpan(0, 0, 30)
@@ -99,7 +98,7 @@ Public Class clsHypCut
             End If
             Dim address As New EndpointAddress(vIP)
             Dim binding As New BasicHttpBinding()
-            binding.MaxReceivedMessageSize = 2147483647
+            binding.MaxReceivedMessageSize = Integer.MaxValue
             binding.ReceiveTimeout = New System.TimeSpan(0, 1, 0)
             binding.SendTimeout = New System.TimeSpan(0, 1, 0)
             Dim cli As New dllHypCut.HCS_Service.DataServiceClient(binding, address)
@@ -123,7 +122,7 @@ Public Class clsHypCut
             Dim vIP As String = "http://127.0.0.1:8171/HCService/DataService/"
             Dim address As New EndpointAddress(vIP)
             Dim binding As New BasicHttpBinding()
-            binding.MaxReceivedMessageSize = 2147483647
+            binding.MaxReceivedMessageSize = Integer.MaxValue
             binding.ReceiveTimeout = New System.TimeSpan(0, 1, 0)
             binding.SendTimeout = New System.TimeSpan(0, 1, 0)
             Dim cli As New dllHypCut.HCS_Service.DataServiceClient(binding, address)
@@ -150,7 +149,7 @@ Public Class clsHypCut
             End If
             Dim address As New EndpointAddress(vIP)
             Dim binding As New BasicHttpBinding()
-            binding.MaxReceivedMessageSize = 2147483647
+            binding.MaxReceivedMessageSize = Integer.MaxValue
             binding.ReceiveTimeout = New System.TimeSpan(0, 1, 0)
             binding.SendTimeout = New System.TimeSpan(0, 1, 0)
             Dim cli As New dllHypCut.HCS_Service.DataServiceClient(binding, address)

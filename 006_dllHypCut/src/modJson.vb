@@ -41,15 +41,15 @@ Module modJson
                 ' and parsing it back gives the same Double.
                 If col.DataType Is GetType(Double) Then
                     Dim ci As New CultureInfo("en-US")
-                    Dim vvv As Double = 0
-                    ' DBNull or a value that cannot convert leaves vvv at 0, so it is written as
+                    Dim vValue As Double = 0
+                    ' DBNull or a value that cannot convert leaves vValue at 0, so it is written as
                     ' "0".
                     Try
-                        vvv = row(col.ColumnName)
+                        vValue = row(col.ColumnName)
                     Catch ex As Exception
 
                     End Try
-                    dic.Add(col.ColumnName, vvv.ToString("R", ci))
+                    dic.Add(col.ColumnName, vValue.ToString("R", ci))
                 Else
                     ' Other types use the current culture, so dates and decimals depend on the
                     ' machine. DBNull becomes "".
